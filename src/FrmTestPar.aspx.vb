@@ -1,0 +1,11 @@
+Public Class FrmTestPar
+    Inherits System.Web.UI.Page
+
+    ''' <summary>
+    ''' Nothing runs here, so the page only renders its markup.
+    ''' </summary>
+    Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+
+    End Sub
+
+End Class
