@@ -9,10 +9,10 @@
 function $i(id) { return document.getElementById(id); }
 function fnSrc() { var e = window.event; return e ? (e.target || e.srcElement) : null; }
 function fnPost(id) { if (window.__doPostBack) __doPostBack(id, ''); else document.forms[0].submit(); }
-// checkboxes of DataGrid2 whose id ends with the given server ID
+// checkboxes of DataGrid2 whose name ends with the given server ID
 function fnBoxes(n) {
-  var r = [], a = document.getElementsByTagName('input'), re = new RegExp('(^|_)' + n + '$');
-  for (var i = 0; i < a.length; i++) if (a[i].type == 'checkbox' && re.test(a[i].id)) r.push(a[i]);
+  var r = [], a = document.getElementsByTagName('input'), re = new RegExp('\\$' + n + '$');
+  for (var i = 0; i < a.length; i++) if (a[i].type == 'checkbox' && re.test(a[i].name)) r.push(a[i]);
   return r;
 }
 // count and sum the ticked lines into TBCsmCnt / TBCsmMoney
@@ -23,7 +23,7 @@ function fnSum() {
     c++;
     var tr = a[i]; while (tr && tr.tagName != 'TR') tr = tr.parentNode;
     var s = tr.getElementsByTagName('span');
-    for (var j = 0; j < s.length; j++) if (/LBdgMoney$/.test(s[j].id)) m += parseFloat(s[j].innerHTML.replace(/,/g, '')) || 0;
+    for (var j = 0; j < s.length; j++) if (/_LBdgMoney(_\d+)?$/.test(s[j].id)) m += parseFloat(s[j].innerHTML.replace(/,/g, '')) || 0;
   }
   $i('TBCsmCnt').value = c; $i('TBCsmMoney').value = Math.round(m * 100) / 100;
 }
