@@ -135,15 +135,15 @@ CREATE TABLE cashRoster (
   PRIMARY KEY (crCode)
 );
 
--- Kind users: who (user name) keeps which category and roster of a kind.
+-- Kind users: who (user name) keeps which categories and rosters of a kind (a user may have several rows).
 CREATE TABLE cashKindUser (
   cskKind varchar(2) NOT NULL,
   cskUser nvarchar(50) NOT NULL,
-  csCode varchar(10) NULL,
-  crCode varchar(10) NULL,
+  csCode varchar(10) NOT NULL DEFAULT '',
+  crCode varchar(10) NOT NULL DEFAULT '',
   cskStatus char(1) NULL DEFAULT '0',
   cskUnitPassFlag char(1) NULL DEFAULT '0',
-  PRIMARY KEY (cskKind, cskUser)
+  PRIMARY KEY (cskKind, cskUser, csCode, crCode)
 );
 
 -- Units a kind user may see (csuUnit = dptCode).
