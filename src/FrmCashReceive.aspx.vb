@@ -753,7 +753,7 @@ Partial Public Class FrmCashReceive
 
         Try
             '更新主檔
-            DB.BaseSql.DAT.BaseCash.EditCashMainData(intDefYear, TBCsmNo.ToolTip, TBCsmDate.Text, TBCsmDate.Text, TBMemo.Text, objGrid2DT.Rows.Count, Val(Replace(TBCsmMoney.Text, ",", "")), , , , True, strLoginUserName, , , , myCmd, myTrans, mySqlConn)
+            DB.Cash.DAT.BaseCash.EditCashMainData(intDefYear, TBCsmNo.ToolTip, TBCsmDate.Text, TBCsmDate.Text, TBMemo.Text, objGrid2DT.Rows.Count, Val(Replace(TBCsmMoney.Text, ",", "")), , , , True, strLoginUserName, , , , myCmd, myTrans, mySqlConn)
             DB.Cash.DAT.BaseCash.DeleteCashDtlData(intDefYear, TBCsmNo.ToolTip, , , , , , , , , , , myCmd, myTrans) '更新帳務
             Dim intLoop As Integer
             With objGrid2DT
