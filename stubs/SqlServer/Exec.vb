@@ -369,6 +369,7 @@ Partial Public Class Session
         NonQuery("PRAGMA busy_timeout=30000")
         If Program.MemDb Then NonQuery("PRAGMA read_uncommitted=1")
         Fn.Register(Db, Me)
+        If Client IsNot Nothing Then SQLitePCL.raw.sqlite3_progress_handler(Db.Handle, 10000, Function(u) If(Client.Client.Poll(0, Net.Sockets.SelectMode.SelectRead), 1, 0), Nothing)
     End Sub
 
     Sub NonQuery(sql As String)
