@@ -1,4 +1,3 @@
-Imports System.Globalization
 Imports System.IO
 Imports System.Text
 Imports System.Text.RegularExpressions
@@ -37,9 +36,6 @@ Public Class Buf
     Function BVar(s As String) As Buf
         Return B(s.Length).Raw(Encoding.Unicode.GetBytes(s))
     End Function
-    Function UsVar(s As String) As Buf
-        Return U16(s.Length).Raw(Encoding.Unicode.GetBytes(s))
-    End Function
     Function Bytes() As Byte()
         Return M.ToArray()
     End Function
@@ -48,107 +44,81 @@ Public Class Buf
     End Sub
 End Class
 
-''' <summary>The TDS type of a result column and how its values are written.</summary>
+''' <summary>The TDS type of a result column (K: INTN, BITN, FLTN, DECIMALN, MONEYN, DATETIMN, NVARCHAR, VARBINARY) and its values.</summary>
 Public Class ColT
-    Public K As String, Size As Integer = 4, Prec As Integer = 18, Scale As Integer, Plp As Boolean
+    Public K As Integer, Size As Integer = 8, Prec As Integer = 18, Scale As Integer, Plp As Boolean
     Public Shared ReadOnly Coll As Byte() = {&H4, &H4, &HD0, 0, 0}   ' Chinese_Taiwan_Stroke_CI_AS
     Shared ReadOnly DtRx As New Regex("^\d{4}-\d\d-\d\d \d\d:\d\d:\d\d(\.\d{1,7})?$")
 
     ''' <summary>Type from the declared column type, else read off the values.</summary>
     Shared Function Pick(decl As String, rows As List(Of Object()), i As Integer) As ColT
-        Dim c As New ColT, d = If(decl, "").ToLowerInvariant(), b = d.Split("("c)(0).Trim()
+        Dim c As New ColT, d = If(decl, "").ToLowerInvariant(), b = d.Split("("c)(0).Trim(), vs = rows.Select(Function(a) a(i))
         If {"INTEGER", "REAL", "TEXT", "BLOB", ""}.Contains(If(decl, "")) Then
-            Dim hI = False, hR = False, hT = False, hB = False, allDt = True
-            For Each a In rows
-                Dim v = a(i)
-                If TypeOf v Is Long Then hI = True
-                If TypeOf v Is Double Then hR = True
-                If TypeOf v Is Byte() Then hB = True
-                If TypeOf v Is String Then hT = True : allDt = allDt AndAlso DtRx.IsMatch(v)
-            Next
-            b = If(hB, "varbinary", If(hT, If(allDt AndAlso Not hI AndAlso Not hR, "datetime", "nvarchar"), If(hR, "float", If(hI, "int", "nvarchar"))))
+            Dim hT = vs.Any(Function(v) TypeOf v Is String), hN = vs.Any(Function(v) TypeOf v Is Long OrElse TypeOf v Is Double)
+            b = If(vs.Any(Function(v) TypeOf v Is Byte()), "blob", If(hT, If(Not hN AndAlso vs.All(Function(v) Fn.IsNull(v) OrElse DtRx.IsMatch(Fn.Str(v))), "datetime", "nvarchar"),
+                If(vs.Any(Function(v) TypeOf v Is Double), "float", If(hN, "int", "nvarchar"))))
         End If
+        c.K = &H26
         Select Case b
-            Case "int", "integer"
-                c.K = "i"
-                For Each a In rows
-                    If TypeOf a(i) Is Long AndAlso (a(i) > Integer.MaxValue OrElse a(i) < Integer.MinValue) Then c.Size = 8
-                Next
-            Case "bigint" : c.K = "i" : c.Size = 8
-            Case "smallint" : c.K = "i" : c.Size = 2
-            Case "tinyint" : c.K = "i" : c.Size = 1
-            Case "bit" : c.K = "bit"
-            Case "float", "real", "double" : c.K = "f"
+            Case "int", "integer" : c.Size = If(vs.Any(Function(v) TypeOf v Is Long AndAlso (v > Integer.MaxValue OrElse v < Integer.MinValue)), 8, 4)
+            Case "smallint" : c.Size = 2
+            Case "tinyint" : c.Size = 1
+            Case "bigint"
+            Case "bit" : c.K = &H68 : c.Size = 1
+            Case "float", "real" : c.K = &H6D
+            Case "money", "smallmoney" : c.K = &H6E
+            Case "datetime", "smalldatetime", "datetime2", "date" : c.K = &H6F
+            Case "binary", "varbinary", "image", "blob" : c.K = &HA5
             Case "decimal", "numeric"
-                c.K = "dec"
+                c.K = &H6A : c.Size = 17
                 Dim m = Regex.Match(d, "\(\s*(\d+)\s*(?:,\s*(\d+))?")
                 If m.Success Then c.Prec = CInt(m.Groups(1).Value) : c.Scale = Val(m.Groups(2).Value)
-            Case "money", "smallmoney" : c.K = "m"
-            Case "datetime", "smalldatetime", "datetime2", "date" : c.K = "dt"
-            Case "binary", "varbinary", "image", "blob", "timestamp", "rowversion" : c.K = "bin"
-            Case Else : c.K = "s"
+            Case Else : c.K = &HE7
         End Select
-        If c.K = "s" OrElse c.K = "bin" Then
-            For Each a In rows
-                If Not Fn.IsNull(a(i)) AndAlso If(TypeOf a(i) Is Byte(), CType(a(i), Byte()).Length > 8000, Fn.Str(a(i)).Length > 4000) Then c.Plp = True
-            Next
-        End If
+        c.Plp = c.K > &HA0 AndAlso vs.Any(Function(v) Not Fn.IsNull(v) AndAlso If(TypeOf v Is Byte(), CType(v, Byte()).Length > 8000, Fn.Str(v).Length > 4000))
         Return c
     End Function
 
     Sub WriteInfo(o As Buf)
-        Select Case K
-            Case "i" : o.B(&H26).B(Size)
-            Case "bit" : o.B(&H68).B(1)
-            Case "f" : o.B(&H6D).B(8)
-            Case "dec" : o.B(&H6A).B(17).B(Prec).B(Scale)
-            Case "m" : o.B(&H6E).B(8)
-            Case "dt" : o.B(&H6F).B(8)
-            Case "s" : o.B(&HE7).U16(If(Plp, &HFFFF, 8000)).Raw(Coll)
-            Case Else : o.B(&HA5).U16(If(Plp, &HFFFF, 8000))
-        End Select
+        o.B(K)
+        If K > &HA0 Then o.U16(If(Plp, &HFFFF, 8000)) Else o.B(Size)
+        If K = &HE7 Then o.Raw(Coll)
+        If K = &H6A Then o.B(Prec).B(Scale)
     End Sub
 
     Sub WriteVal(o As Buf, v As Object)
-        If Not Fn.IsNull(v) Then
-            Try
+        Dim b() As Byte = Nothing
+        Try
+            If Not Fn.IsNull(v) Then
                 Select Case K
-                    Case "i"
-                        Dim l As Long = Fn.ToLong(v)
-                        o.B(Size).Raw(BitConverter.GetBytes(l).Take(Size).ToArray()) : Return
-                    Case "bit" : o.B(1).B(If(Fn.ToDbl(v) <> 0, 1, 0)) : Return
-                    Case "f" : o.B(8).W.Write(Fn.ToDbl(v)) : Return
-                    Case "dec"
-                        Dim m = Decimal.Truncate(Decimal.Round(Fn.ToDec(v), Scale, MidpointRounding.AwayFromZero) * CDec(10 ^ Scale))
-                        Dim bits = Decimal.GetBits(Math.Abs(m))
-                        o.B(17).B(If(m < 0, 0, 1)).I32(bits(0)).I32(bits(1)).I32(bits(2)).I32(0) : Return
-                    Case "m"
-                        Dim l = CLng(Decimal.Round(Fn.ToDec(v) * 10000D))
-                        o.B(8).I32(CInt(l >> 32)).W.Write(CUInt(l And &HFFFFFFFFL)) : Return
-                    Case "dt"
+                    Case &H26 : b = BitConverter.GetBytes(Fn.ToLong(v)).Take(Size).ToArray()
+                    Case &H68 : b = New Byte() {If(Fn.ToDbl(v) <> 0, 1, 0)}
+                    Case &H6D : b = BitConverter.GetBytes(Fn.ToDbl(v))
+                    Case &H6A
+                        Dim x = Decimal.Round(Fn.ToDec(v), Scale, MidpointRounding.AwayFromZero), g = Decimal.GetBits(Decimal.Truncate(Math.Abs(x) * CDec(10 ^ Scale)))
+                        b = New Buf().B(If(x < 0, 0, 1)).I32(g(0)).I32(g(1)).I32(g(2)).I32(0).Bytes()
+                    Case &H6E
+                        Dim l = BitConverter.GetBytes(CLng(Decimal.Round(Fn.ToDec(v) * 10000D)))
+                        b = l.Skip(4).Concat(l.Take(4)).ToArray()
+                    Case &H6F
                         Dim dt = Fn.ParseDt(v)
-                        If dt IsNot Nothing Then
-                            Dim days = (CDate(dt).Date - #1/1/1900#).Days, ticks = CInt(Math.Round(CDate(dt).TimeOfDay.TotalMilliseconds * 0.3))
-                            o.B(8).I32(days).I32(ticks) : Return
-                        End If
-                    Case Else
-                        Dim b = If(K = "bin" AndAlso TypeOf v Is Byte(), v, If(K = "bin", Encoding.UTF8, Encoding.Unicode).GetBytes(Fn.Str(v)))
-                        If Plp Then
-                            o.I64(b.Length)
-                            If b.Length > 0 Then o.I32(b.Length).Raw(b)
-                            o.I32(0)
-                        Else
-                            o.U16(b.Length).Raw(b)
-                        End If
-                        Return
+                        If dt IsNot Nothing Then b = New Buf().I32((CDate(dt).Date - #1/1/1900#).Days).I32(CInt(Math.Round(CDate(dt).TimeOfDay.TotalMilliseconds * 0.3))).Bytes()
+                    Case &HA5 : b = If(TypeOf v Is Byte(), v, Encoding.UTF8.GetBytes(Fn.Str(v)))
+                    Case Else : b = Encoding.Unicode.GetBytes(Fn.Str(v))
                 End Select
-            Catch ex As FormatException
-            End Try
-        End If
-        If K = "s" OrElse K = "bin" Then
-            If Plp Then o.I64(-1) Else o.U16(&HFFFF)
+            End If
+        Catch ex As FormatException   ' a value SQLite holds that the column's type cannot show goes out as NULL
+        End Try
+        If K < &HA0 Then
+            If b Is Nothing Then o.B(0) Else o.B(b.Length).Raw(b)
+        ElseIf Plp Then   ' PLP: total length, one chunk, terminator
+            If b Is Nothing Then o.I64(-1) Else o.I64(b.Length)
+            If b IsNot Nothing AndAlso b.Length > 0 Then o.I32(b.Length).Raw(b)
+            If b IsNot Nothing Then o.I32(0)
+        ElseIf b Is Nothing Then
+            o.U16(&HFFFF)
         Else
-            o.B(0)
+            o.U16(b.Length).Raw(b)
         End If
     End Sub
 End Class
@@ -157,6 +127,11 @@ End Class
 Partial Public Class Session
     Public Db As SqliteConnection, TranCount As Integer, TranId As Long, NoCount As Boolean, LastError As String
     Public Out As New Buf, LastDone As Long = -1, InProc As Boolean
+    Shared ReadOnly Errs As String() = {"no such table: (?:main\.)?([^'\s]+)", "208", "Invalid object name '$1'.",
+        "(?:UNIQUE|PRIMARY KEY) constraint failed: (\w+)\.", "2627", "Violation of PRIMARY KEY constraint 'PK_$1'. Cannot insert duplicate key in object 'dbo.$1'.",
+        "no such column: ([^'\s]+)", "207", "Invalid column name '$1'.",
+        "NOT NULL constraint failed: (\w+)\.(\w+)", "515", "Cannot insert the value NULL into column '$2', table 'dbo.$1'; column does not allow nulls.",
+        "(Conversion failed[^']*)", "245", "$1"}
 
     Sub OpenDb()
         Db = New SqliteConnection(Program.ConnStr)
@@ -164,6 +139,7 @@ Partial Public Class Session
         NonQuery("PRAGMA busy_timeout=30000")
         If Program.MemDb Then NonQuery("PRAGMA read_uncommitted=1")
         Fn.Register(Db, Me)
+        ' an ATTENTION (cancel) from the client interrupts a running statement
         If Client IsNot Nothing Then SQLitePCL.raw.sqlite3_progress_handler(Db.Handle, 10000, Function(u) If(Client.Client.Poll(0, Net.Sockets.SelectMode.SelectRead), 1, 0), Nothing)
     End Sub
 
@@ -175,14 +151,12 @@ Partial Public Class Session
 
     ''' <summary>A command for SQL text, binding each @name it uses from the parameters (names match case-insensitively).</summary>
     Function Cmd(sql As String, pars As Dictionary(Of String, Object)) As SqliteCommand
-        Dim c = Db.CreateCommand()
+        Dim c = Db.CreateCommand(), v As Object = Nothing
         c.CommandText = sql
-        For Each t In TSql.Lex(sql)
-            If t.K = "v"c AndAlso Not t.T.StartsWith("@@") AndAlso Not c.Parameters.Contains(t.T) Then
-                Dim v As Object = Nothing
-                If pars Is Nothing OrElse Not pars.TryGetValue(t.T, v) Then Throw New SqlErr(137, $"Must declare the scalar variable ""{t.T}"".")
-                c.Parameters.AddWithValue(t.T, v)
-            End If
+        For Each t In TSql.Lex(sql).Where(Function(x) x.K = "v"c AndAlso Not x.T.StartsWith("@@"))
+            If c.Parameters.Contains(t.T) Then Continue For
+            If pars Is Nothing OrElse Not pars.TryGetValue(t.T, v) Then Throw New SqlErr(137, $"Must declare the scalar variable ""{t.T}"".")
+            c.Parameters.AddWithValue(t.T, v)
         Next
         Return c
     End Function
@@ -205,16 +179,12 @@ Partial Public Class Session
         For Each st In sts
             If st.Toks IsNot Nothing Then
                 RunOne(st.Toks, pars)
-            ElseIf st.Cond IsNot Nothing Then
-                Using c = Cmd("SELECT CASE WHEN " & TSql.Emit(TSql.Generic(st.Cond)) & " THEN 1 ELSE 0 END", pars)
-                    If CLng(c.ExecuteScalar()) = 1 Then
-                        RunList(st.Body, pars)
-                    ElseIf st.Els IsNot Nothing Then
-                        RunList(st.Els, pars)
-                    End If
-                End Using
-            Else
+            ElseIf st.Cond Is Nothing Then
                 RunList(st.Body, pars)
+            Else
+                Using c = Cmd("SELECT CASE WHEN " & TSql.Emit(TSql.Generic(st.Cond)) & " THEN 1 ELSE 0 END", pars)
+                    RunList(If(CLng(c.ExecuteScalar()) = 1, st.Body, If(st.Els, New List(Of Stmt))), pars)
+                End Using
             End If
         Next
     End Sub
@@ -227,55 +197,43 @@ Partial Public Class Session
             Case "SET"
                 If ts.Count > 2 AndAlso ts(1).U = "NOCOUNT" Then NoCount = ts(2).U = "ON"
                 Return
-            Case "SAVE", "USE", "PRINT", "DECLARE", "EXEC", "EXECUTE", "GO", "RETURN", "RAISERROR" : Return
+            Case "SAVE", "USE", "PRINT", "DECLARE", "EXEC", "EXECUTE", "RETURN" : Return
         End Select
-        Dim code = Array.IndexOf({"SELECT", "WITH", "INSERT", "DELETE", "UPDATE"}, f), count = -1, rows = False
+        Dim code = Array.IndexOf({"SELECT", "WITH", "INSERT", "DELETE", "UPDATE"}, f), count = 0, rows = False
         For Each sql In TSql.Rewrite(ts)
             Using c = Cmd(sql, pars), r = c.ExecuteReader()
                 If r.FieldCount > 0 Then WriteRows(r) : rows = True Else count = r.RecordsAffected
             End Using
         Next
-        If Not rows Then Done(If(code >= 2, &H10, 0), If(code >= 2, &HC1 + code, 0), Math.Max(count, 0))
+        If Not rows Then Done(If(code >= 2, &H10, 0), If(code >= 2, &HC1 + code, 0), count)
     End Sub
 
     ''' <summary>Writes a DONE (DONEINPROC inside sp_executesql) with the more-results bit; the batch end clears it on the last.</summary>
     Sub Done(st As Integer, cmd As Integer, cnt As Long)
-        If NoCount Then st = st And Not &H10
         LastDone = Out.M.Length + 1
-        Out.B(If(InProc, &HFF, &HFD)).U16(st Or 1).U16(cmd).I64(cnt)
+        Out.B(If(InProc, &HFF, &HFD)).U16(If(NoCount, st And Not &H10, st) Or 1).U16(cmd).I64(cnt)
     End Sub
 
+    ''' <summary>A result set: COLMETADATA, ROWs, DONE with the row count.</summary>
     Sub WriteRows(r As SqliteDataReader)
-        Dim n = r.FieldCount, decl(n - 1) As String, rows As New List(Of Object())
-        For i = 0 To n - 1
-            Try
-                decl(i) = r.GetDataTypeName(i)
-            Catch ex As Exception
-            End Try
+        Dim n = r.FieldCount, decl = Enumerable.Range(0, n).Select(Function(i) r.GetDataTypeName(i)).ToArray(), rows As New List(Of Object())
+        For i = 0 To n - 1   ' the reader drops "(p,s)" from declared types: decimals read theirs from the table
+            If Not {"decimal", "numeric"}.Contains(decl(i).Trim().ToLowerInvariant()) Then Continue For
+            Dim sch = r.GetSchemaTable().Rows(i)
+            Using c = Cmd("SELECT type FROM pragma_table_info(@t) WHERE name=@c COLLATE NOCASE", New Dictionary(Of String, Object) From {{"@t", sch("BaseTableName")}, {"@c", sch("BaseColumnName")}})
+                decl(i) = If(c.ExecuteScalar(), decl(i))
+            End Using
         Next
-        If decl.Any(Function(x) {"decimal", "numeric"}.Contains(If(x, "").Trim().ToLowerInvariant())) Then
-            Dim sch = r.GetSchemaTable()   ' the reader drops "(p,s)" from declared types: read them from the table
-            For i = 0 To n - 1
-                If Not {"decimal", "numeric"}.Contains(If(decl(i), "").Trim().ToLowerInvariant()) OrElse IsDBNull(sch.Rows(i)("BaseTableName")) Then Continue For
-                Using c = Db.CreateCommand()
-                    c.CommandText = "SELECT type FROM pragma_table_info(@t) WHERE name=@c COLLATE NOCASE"
-                    c.Parameters.AddWithValue("@t", sch.Rows(i)("BaseTableName")) : c.Parameters.AddWithValue("@c", sch.Rows(i)("BaseColumnName"))
-                    decl(i) = If(c.ExecuteScalar(), decl(i))
-                End Using
-            Next
-        End If
         While r.Read()
             Dim a(n - 1) As Object
             r.GetValues(a) : rows.Add(a)
         End While
-        Dim cols(n - 1) As ColT
+        Dim cols = Enumerable.Range(0, n).Select(Function(i) ColT.Pick(decl(i), rows, i)).ToArray()
         Out.B(&H81).U16(n)
         For i = 0 To n - 1
-            cols(i) = ColT.Pick(decl(i), rows, i)
             Out.I32(0).U16(9)
             cols(i).WriteInfo(Out)
-            Dim nm = r.GetName(i)
-            Out.BVar(If(nm.Length > 128, nm.Substring(0, 128), nm))
+            Out.BVar(Left(r.GetName(i), 128))
         Next
         For Each a In rows
             Out.B(&HD1)
@@ -308,6 +266,7 @@ Partial Public Class Session
         If TranCount > 0 AndAlso AutoCommit() Then TranCount = 0 : EnvTran(10, 0, TranId)
     End Sub
 
+    ''' <summary>ENVCHANGE begin (8), commit (9) or rollback (10) with the 8-byte transaction descriptor.</summary>
     Sub EnvTran(typ As Integer, nw As Long, old As Long)
         Dim b = New Buf().B(typ)
         If nw <> 0 Then b.B(8).I64(nw) Else b.B(0)
@@ -316,23 +275,16 @@ Partial Public Class Session
     End Sub
 
     Sub WriteErr(num As Integer, msg As String)
-        Out.Token(&HAA, New Buf().I32(num).B(1).B(16).UsVar(msg).BVar("SQLSTANDIN").BVar("").I32(1))
+        Out.Token(&HAA, New Buf().I32(num).B(1).B(16).U16(msg.Length).Raw(Encoding.Unicode.GetBytes(msg)).BVar("SQLSTANDIN").BVar("").I32(1))
     End Sub
 
-    ''' <summary>SQLite's errors as SQL Server's numbers.</summary>
+    ''' <summary>SQLite's errors as SQL Server's numbers (50000 for the rest).</summary>
     Shared Function MapErr(ex As Exception) As SqlErr
         If TypeOf ex Is SqlErr Then Return ex
-        Dim m = ex.Message, g As Match
-        g = Regex.Match(m, "no such table: (?:main\.)?([^'\s]+)")
-        If g.Success Then Return New SqlErr(208, $"Invalid object name '{g.Groups(1).Value}'.")
-        g = Regex.Match(m, "(?:UNIQUE|PRIMARY KEY) constraint failed: (\w+)\.")
-        If g.Success Then Return New SqlErr(2627, $"Violation of PRIMARY KEY constraint 'PK_{g.Groups(1).Value}'. Cannot insert duplicate key in object 'dbo.{g.Groups(1).Value}'.")
-        g = Regex.Match(m, "no such column: ([^'\s]+)")
-        If g.Success Then Return New SqlErr(207, $"Invalid column name '{g.Groups(1).Value}'.")
-        g = Regex.Match(m, "NOT NULL constraint failed: (\w+)\.(\w+)")
-        If g.Success Then Return New SqlErr(515, $"Cannot insert the value NULL into column '{g.Groups(2).Value}', table 'dbo.{g.Groups(1).Value}'; column does not allow nulls.")
-        g = Regex.Match(m, "Conversion failed[^']*")
-        If g.Success Then Return New SqlErr(245, g.Value)
-        Return New SqlErr(50000, m)
+        For k = 0 To Errs.Length - 1 Step 3
+            Dim g = Regex.Match(ex.Message, Errs(k))
+            If g.Success Then Return New SqlErr(CInt(Errs(k + 1)), g.Result(Errs(k + 2)))
+        Next
+        Return New SqlErr(50000, ex.Message)
     End Function
 End Class
