@@ -258,7 +258,7 @@ Public Module TSql
     Dim iSet = Find(ts, "SET", 1)
     If iSet < 0 Then Return ts
     Dim iFrom = Find(ts, "FROM", iSet), iWhere = Find(ts, "WHERE", iSet), e = If(iWhere > 0, iWhere, ts.Count)
-    Dim sets = ts.GetRange(iSet + 1, If(iFrom > 0, iFrom, e) - iSet - 1), d = 0
+    Dim sets = ts.GetRange(iSet + 1, If(iFrom > 0, iFrom, e) - iSet - 1)
     For j = sets.Count - 4 To 0 Step -1
       If (j = 0 OrElse sets(j - 1).T = ",") AndAlso sets(j + 1).T = "." AndAlso sets(j + 3).T = "=" Then sets.RemoveRange(j, 2)
     Next
