@@ -62,6 +62,6 @@ CONF
 nginx -c "$RUN/nginx.conf" -p "$RUN"
 
 for i in $(seq 1 60); do
-  curl -s -o /dev/null "http://127.0.0.1:$PORT/Portal/Login.ashx" && break; sleep 1
+  curl -sf -o /dev/null "http://127.0.0.1:$PORT/Portal/Login.ashx" && break; sleep 1
 done
 echo "Site: http://127.0.0.1:$PORT/Portal/Login.ashx   (stop: ./start.sh stop)"

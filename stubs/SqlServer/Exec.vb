@@ -134,6 +134,9 @@ Partial Public Class Session
     "(Conversion failed[^']*)", "245", "$1"}
 
   Sub OpenDb()
+    ' all clients share the keeper's connection (one SQLite writer, as a page may write on a second connection
+    ' while its own transaction is open); each client's transaction is a savepoint of its own
+    If Client IsNot Nothing Then Db = Program.Keeper.Db : Return
     Db = New SqliteConnection(Program.ConnStr)
     Db.Open()
     NonQuery("PRAGMA busy_timeout=30000")
@@ -248,7 +251,7 @@ Partial Public Class Session
 
   Sub BeginTran()
     If TranCount = 0 Then
-      If AutoCommit() Then NonQuery("BEGIN")
+      NonQuery("SAVEPOINT s" & Spid)
       TranId += 1 : EnvTran(8, TranId, 0)
     End If
     TranCount += 1
@@ -257,8 +260,18 @@ Partial Public Class Session
   Sub EndTran(commit As Boolean)
     If TranCount = 0 Then Throw New SqlErr(If(commit, 3902, 3903), $"The {If(commit, "COMMIT", "ROLLBACK")} TRANSACTION request has no corresponding BEGIN TRANSACTION.")
     If commit AndAlso TranCount > 1 Then TranCount -= 1 : Return
-    If Not AutoCommit() Then NonQuery(If(commit, "COMMIT", "ROLLBACK"))
+    EndSavepoint(commit)
     TranCount = 0 : EnvTran(If(commit, 9, 10), 0, TranId)
+  End Sub
+
+  ''' <summary>Commits (releases) or rolls back this client's savepoint, if it still stands.</summary>
+  Sub EndSavepoint(commit As Boolean)
+    If AutoCommit() Then Return
+    Try
+      If Not commit Then NonQuery("ROLLBACK TO s" & Spid)
+      NonQuery("RELEASE s" & Spid)
+    Catch ex As SqliteException
+    End Try
   End Sub
 
   ''' <summary>After an error: when SQLite ended the transaction itself, tell the client it was rolled back.</summary>
