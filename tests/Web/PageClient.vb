@@ -60,7 +60,16 @@ Public Class PageClient
         Return WebUtility.HtmlDecode(Regex.Match(tag, "\s" & name & "=""([^""]*)""", RegexOptions.IgnoreCase).Groups(1).Value)
     End Function
 
-    ''' <summary>The options (value, text) of a drop-down list in the page.</summary>
+    ''' <summary>The messages the page alerts (ToolsFun.WebMsgFun.Show), in order.</summary>
+    Public Function Messages() As List(Of String)
+        Dim l As New List(Of String)
+        For Each m As Match In Regex.Matches(Html, "alert\('((?:[^'\\]|\\.)*)'\);")
+            l.Add(Regex.Unescape(m.Groups(1).Value))
+        Next
+        Return l
+    End Function
+
+    ''' <summary>The option values of a drop-down list in the page.</summary>
     Public Function Options(ByVal name As String) As List(Of String)
         Dim l As New List(Of String)
         Dim m As Match = Regex.Match(Html, "<select\s[^>]*name=""" & Regex.Escape(name) & """[^>]*>(.*?)</select>", RegexOptions.Singleline)
