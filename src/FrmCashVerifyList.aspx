@@ -22,10 +22,10 @@
     <asp:BoundColumn DataField="csmCnt" HeaderText="筆數" />
     <asp:BoundColumn DataField="csmMoney" HeaderText="金額" DataFormatString="{0:#,0}" />
     <asp:BoundColumn DataField="csmMemo" HeaderText="備註" />
-    <asp:TemplateColumn HeaderText="建立者"><ItemTemplate><asp:Label ID="LBCreateUser" runat="server" Text='<%# Eval("csmCreateUser") %>' ToolTip='<%# Eval("UnitPassFlag") %>' /></ItemTemplate></asp:TemplateColumn>
-    <asp:TemplateColumn HeaderText="會計"><ItemTemplate><asp:Label ID="LBcsmPassFlag" runat="server" Text='<%# Val(Eval("csmPassFlag") & "") %>' /></ItemTemplate></asp:TemplateColumn>
-    <asp:TemplateColumn HeaderText="單位"><ItemTemplate><asp:Label ID="LBcsmUnitPassFlag" runat="server" Text='<%# Val(Eval("csmUnitPassFlag") & "") %>' /></ItemTemplate></asp:TemplateColumn>
-    <asp:TemplateColumn HeaderText="退回原因"><ItemTemplate><asp:TextBox ID="txt_RejectCause" runat="server" /></ItemTemplate></asp:TemplateColumn>
+    <asp:TemplateColumn HeaderText="建立者"><ItemTemplate><asp:Label ID="LBCreateUser" runat="server" Text='<%# Eval("csmCreateUser") %>' ToolTip='<%# Eval("AccCheckFlag") %>' /></ItemTemplate></asp:TemplateColumn>
+    <asp:TemplateColumn HeaderText="會計"><ItemTemplate><asp:Label ID="LBcsmPassFlag" runat="server" Text='<%# Eval("csmPassFlag") %>' /></ItemTemplate></asp:TemplateColumn>
+    <asp:TemplateColumn HeaderText="單位"><ItemTemplate><asp:Label ID="LBcsmUnitPassFlag" runat="server" Text='<%# Eval("csmUnitPassFlag") %>' /></ItemTemplate></asp:TemplateColumn>
+    <asp:TemplateColumn HeaderText="退回原因"><ItemTemplate><asp:TextBox ID="txt_RejectCause" runat="server" Text='<%# Eval("csmRejectCause") %>' /></ItemTemplate></asp:TemplateColumn>
   </Columns>
 </asp:DataGrid>
 </form>
