@@ -363,7 +363,7 @@ INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuPage, mnuMode) VALUES ('CASH34', '支
 INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuPage, mnuMode) VALUES ('CASH41', '零用金撥還單位審核', 'FrmCashReturn.aspx', 'mod=5&csmKind=0&point=1');
 INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuPage, mnuMode) VALUES ('CASH42', '電子支付撥還單位審核', 'FrmCashReturn.aspx', 'mod=5&csmKind=1&point=1');
 INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuPage, mnuMode) VALUES ('CASH51', '會計批次審核', 'FrmCashVerifyList.aspx', 'mod=2&csmKind=0&Reject=0');
-INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuPage, mnuMode) VALUES ('CASH52', '會計批次退回', 'FrmCashVerifyList.aspx', 'mod=2&csmKind=0&Reject=1');
+INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuPage, mnuMode) VALUES ('CASH52', '會計批次退回', 'FrmCashVerifyList.aspx', 'mod=2&csmKind=0&AutoPass=1&Reject=1');
 INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuPage, mnuMode) VALUES ('CASH53', '單位批次審核', 'FrmCashVerifyList.aspx', 'mod=5&csmKind=0&Reject=0');
 INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuPage, mnuMode) VALUES ('CASH54', '單位批次退回', 'FrmCashVerifyList.aspx', 'mod=5&csmKind=0&Reject=1');
 INSERT INTO sysMenu (PK_MnuNo, mnuName, mnuPage, mnuMode) VALUES ('CASH55', '會計批次審核(自動通過)', 'FrmCashVerifyList.aspx', 'mod=2&csmKind=0&AutoPass=1&Reject=0');
