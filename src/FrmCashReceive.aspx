@@ -12,7 +12,7 @@ function boxes(){var r=[],a=document.getElementById('DataGrid2').getElementsByTa
  for(var i=0;i<a.length;i++)if(a[i].type=='checkbox'&&a[i].getAttribute('alt')!=null)r.push(a[i]);return r;}
 function recount(){var b=boxes(),n=0,m=0;
  for(var i=0;i<b.length;i++)if(b[i].checked){n++;var t=b[i].parentNode;while(t.tagName!='TR')t=t.parentNode;
-  var s=t.getElementsByTagName('span');for(var j=0;j<s.length;j++)if(/LBdgMoney$/.test(s[j].id))m+=parseFloat(s[j].innerHTML.replace(/,/g,''))||0;}
+  var s=t.getElementsByTagName('span');for(var j=0;j<s.length;j++)if(/LBdgMoney(_\d+)?$/.test(s[j].id))m+=parseFloat(s[j].innerHTML.replace(/,/g,''))||0;}
  document.getElementById('TBCsmCnt').value=n;document.getElementById('TBCsmMoney').value=m;}
 function checkSelect(w){var e=window.event,c=e&&(e.target||e.srcElement),b=boxes();
  if(c)for(var i=0;i<b.length;i++)if(b[i].getAttribute('alt')==w&&!b[i].disabled)b[i].checked=c.checked;recount();}
@@ -84,7 +84,6 @@ function selectAll(el){var c=el.tagName=='INPUT'?el:el.getElementsByTagName('inp
 <asp:TemplateColumn HeaderText="領用編號"><ItemTemplate><asp:Label ID="LBCsmNo" runat="server" Text='<%# Eval("csmNo") %>' ToolTip='<%# Eval("csmNo") %>' /></ItemTemplate></asp:TemplateColumn>
 <asp:BoundColumn DataField="csmSDate" HeaderText="日期" DataFormatString="{0:yyyy/MM/dd}" />
 <asp:TemplateColumn HeaderText="分類"><ItemTemplate><asp:Label ID="LBSort" runat="server" Text='<%# Eval("csName") %>' ToolTip='<%# Eval("csCode") & "," & Eval("crCode") %>' /></ItemTemplate></asp:TemplateColumn>
-<asp:BoundColumn DataField="crName" HeaderText="戶別" />
 <asp:BoundColumn DataField="csmCnt" HeaderText="筆數" />
 <asp:BoundColumn DataField="csmMoney" HeaderText="金額" DataFormatString="{0:#,0}" />
 <asp:BoundColumn DataField="csmMemo" HeaderText="備註" />

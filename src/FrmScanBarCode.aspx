@@ -7,7 +7,7 @@ function boxes(){var r=[],a=document.getElementById('DataGrid2').getElementsByTa
 function checkAll(w){var e=window.event,c=e&&(e.target||e.srcElement),b=boxes(),n=0,m=0;
  for(var i=0;i<b.length;i++){if(c&&b[i].getAttribute('alt')==w&&!b[i].disabled)b[i].checked=c.checked;
   if(b[i].checked){n++;var t=b[i].parentNode;while(t.tagName!='TR')t=t.parentNode;
-   var s=t.getElementsByTagName('span');for(var j=0;j<s.length;j++)if(/LBdgMoney$/.test(s[j].id))m+=parseFloat(s[j].innerHTML.replace(/,/g,''))||0;}}
+   var s=t.getElementsByTagName('span');for(var j=0;j<s.length;j++)if(/LBdgMoney(_\d+)?$/.test(s[j].id))m+=parseFloat(s[j].innerHTML.replace(/,/g,''))||0;}}
  document.getElementById('TBCsmCnt').value=n;document.getElementById('TBCsmMoney').value=m;}
 window.onload=function(){var f=document.getElementById('txt_infoStream'),k=f.value,o=window.opener;f.value='';
  if(k&&o&&!o.closed){var t=o.document.getElementById('txt_acmWordNum');t.value=k;
