@@ -24,10 +24,11 @@ mkdir -p "$RUN/tmp" "$RUN/bin"
 dotnet build src/UICashWeb.vbproj -nologo -v q
 dotnet build stubs/SqlServer/SqlServer.vbproj -nologo -v q -o "$RUN/sqlserver"
 
-# SQL Server stand-in, loading the schema
-rm -f "${DB:=$RUN/cash.db}"
+# SQL Server stand-in; it loads the schema into a new database, and keeps an existing one
+DB=${DB:-$RUN/cash.db}
 dotnet "$RUN/sqlserver/SqlServer.dll" --port "$DB_PORT" --db "$DB" --script db/cash.sql >"$RUN/sqlserver.log" 2>&1 &
 echo $! >"$RUN/sqlserver.pid"
+for i in $(seq 1 30); do grep -q listening "$RUN/sqlserver.log" && break; sleep 1; done
 
 # vbnc: Mono's ASP.NET compiles the pages with a program of that name; hand it to Roslyn's vbc.exe from NuGet
 VBC=$(ls "${NUGET_PACKAGES:-$HOME/.nuget/packages}"/microsoft.net.compilers.toolset/4.14.0/tasks/net472/vbc.exe)

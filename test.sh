@@ -5,5 +5,7 @@ set -e
 cd "$(dirname "$0")"
 export MONO_IOMAP=all
 trap './start.sh stop >/dev/null' EXIT
+export DB=$PWD/run/test.db      # the tests start on a new database
+rm -f "$DB" "$DB"-*
 ./start.sh
 dotnet test tests/CashTests.vbproj -nologo
