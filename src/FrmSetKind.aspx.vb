@@ -60,6 +60,7 @@ Public Class FrmSetKind
                 Next
             End If
         End If
+        If strCsmKind = "" And IsPostBack Then strCsmKind = ddlKind.SelectedValue
         '====================================================
         If Not IsPostBack Then
             BindDDLControlData()
@@ -99,6 +100,7 @@ Public Class FrmSetKind
             ToolsFun.WebDDListFun.AddItem(ddlKind.Items, strCsmKind, strKindName)
             ddlKind.SelectedValue = strCsmKind
         End If
+        If strCsmKind = "" Then strCsmKind = ddlKind.SelectedValue
 
     End Sub
 
@@ -118,7 +120,7 @@ Public Class FrmSetKind
         Dim dvGrid As DataView = dtGrid.DefaultView
         dvGrid.Sort = XSSHtmlEncode(Me.ViewState("SortField")) & ""
         grid_Main.DataSource = dvGrid
-        If grid_Main.CurrentPageIndex <> 0 And dvGrid.Count = 1 Then
+        If grid_Main.CurrentPageIndex <> 0 And dvGrid.Count <= grid_Main.CurrentPageIndex * grid_Main.PageSize Then
             grid_Main.CurrentPageIndex -= 1
         End If
         Try
@@ -759,7 +761,8 @@ Public Class FrmSetKind
 #End Region
 
     Private Sub ddlKind_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ddlKind.SelectedIndexChanged
-        grid_Main.DataSource = LoadGridMainData(XSSHtmlEncode(ddlKind.SelectedValue))
-        grid_Main.DataBind()
+        grid_Main.CurrentPageIndex = 0
+        BindGrid()
+        set_Butten(grid_Main, "DEF")
     End Sub
 End Class
