@@ -108,7 +108,7 @@ Public Class FrmCashVerifyList : Inherits System.Web.UI.Page
             tmpUserList = GetCsCodeListData(objCashKindDT)
         End If
 
-        txt_PassDate.Text = DB.Base.BIZ.BaseBiz.WDateToCDate(DateTime.Today.Date())
+        If Not IsPostBack Then txt_PassDate.Text = DB.Base.BIZ.BaseBiz.WDateToCDate(DateTime.Today.Date())
 
         ' ISNULL makes a missing flag count as "0". With Reject=0 the list shows claims not yet
         ' passed; with Reject=1 it shows passed claims so they can be sent back.
@@ -224,8 +224,8 @@ Public Class FrmCashVerifyList : Inherits System.Web.UI.Page
         If Val(Replace(TBPageQty.Text, ",", "")) <= 0 Then TBPageQty.Text = 20 '如為空，帶入20
         DataGrid1.PageSize = Val(Replace(TBPageQty.Text, ",", ""))
         ' This keeps the page index within the row count. For example, 45 rows at 20 per page
-        ' allow an index of at most 45 \ 20 = 2.
-        If DataGrid1.CurrentPageIndex > (objData.Rows.Count \ DataGrid1.PageSize) Then DataGrid1.CurrentPageIndex = (objData.Rows.Count \ DataGrid1.PageSize) '防止資料不足
+        ' allow an index of at most (45 - 1) \ 20 = 2.
+        If DataGrid1.CurrentPageIndex > ((objData.Rows.Count - 1) \ DataGrid1.PageSize) Then DataGrid1.CurrentPageIndex = ((objData.Rows.Count - 1) \ DataGrid1.PageSize) '防止資料不足
 
         Return objData
     End Function
@@ -288,7 +288,7 @@ Public Class FrmCashVerifyList : Inherits System.Web.UI.Page
     ''' </summary>
     Protected Sub TBPageQty_TextChanged(sender As Object, e As EventArgs) Handles TBPageQty.TextChanged
 
-        LoadGrid1Data(, , , , , , strWhereTxt, , , , tmpUserList, Nothing) '整理報帳單記錄
+        LoadGrid1Data(, , , , , , strWhereTxt, , , , , tmpUserList) '整理報帳單記錄
 
     End Sub
 
@@ -299,7 +299,7 @@ Public Class FrmCashVerifyList : Inherits System.Web.UI.Page
     Private Sub DataGrid1_PageIndexChanged(source As Object, e As DataGridPageChangedEventArgs) Handles DataGrid1.PageIndexChanged
         DataGrid1.CurrentPageIndex = e.NewPageIndex
 
-        LoadGrid1Data(, , , , , , strWhereTxt, , , , tmpUserList, Nothing) '整理報帳單記錄
+        LoadGrid1Data(, , , , , , strWhereTxt, , , , , tmpUserList) '整理報帳單記錄
 
     End Sub
 
@@ -479,9 +479,10 @@ Public Class FrmCashVerifyList : Inherits System.Web.UI.Page
                 WebMsgFun.Show("儲存失敗!" & ex.Message.ToString)
             End Try
         End With
+        trans.Commit() : objConn.Close()
 
         ' Rebinding after the save refreshes the flags and the tooltips, so the next save compares
         ' against the stored state.
-        BindGrid1Data(, , , , , , strWhereTxt, , tmpUserList) '整理報帳單記錄
+        BindGrid1Data(, , , , , , strWhereTxt, , , tmpUserList) '整理報帳單記錄
     End Sub
 End Class
