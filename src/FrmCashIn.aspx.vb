@@ -415,6 +415,7 @@ Partial Public Class FrmCashIn
     '取消存檔建時的狀態，同時重新查詢一次資料
     Private Sub BtnCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BtnCancel.Click
         Me.ViewState("strWorkStatus") = "cancel"
+        Me.ViewState("AddInital") = ""
         DisableGrid1LinkBtn()           '設定DataGrid不可被點選
         BindGrid1Data(0, Nothing, intDefYear, 0, DDLSortStatus.SelectedValue, Nothing, Nothing, Nothing, DDLSortMonth.SelectedValue, Nothing)
         BtnSaveStatus()                 '設定存檔後可使用的按鈕

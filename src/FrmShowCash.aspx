@@ -3,7 +3,7 @@
 <head><meta charset="utf-8" /><title>零用金概況</title></head>
 <body>
 <form id="form1" runat="server">
-分類<asp:DropDownList ID="ddl_Sort" runat="server" AutoPostBack="True" />
+分類<asp:DropDownList ID="ddl_Sort" runat="server" AutoPostBack="True" AppendDataBoundItems="True"><asp:ListItem Value="">全部</asp:ListItem></asp:DropDownList>
 <table>
 <tr><td>期初</td><td><asp:Label ID="LBInital" runat="server" /></td></tr>
 <tr><td>總支出</td><td><asp:Label ID="LBPayTotal" runat="server" /></td></tr>
