@@ -18,8 +18,9 @@ Public Class SettingsTests
         End Using
     End Function
 
+    ''' <summary>This test's own codes (SK...) in a list; other tests' rows may stand beside them.</summary>
     Private Shared Function Codes(ByVal dt As DataTable, ByVal col As String) As String
-        Return String.Join(",", dt.Rows.Cast(Of DataRow)().Select(Function(r) r(col) & ""))
+        Return String.Join(",", dt.Rows.Cast(Of DataRow)().Select(Function(r) r(col) & "").Where(Function(c) c.StartsWith("SK", StringComparison.OrdinalIgnoreCase)))
     End Function
 
     <Fact>
