@@ -479,7 +479,6 @@ Public Class FrmCashVerifyList : Inherits System.Web.UI.Page
                 WebMsgFun.Show("儲存失敗!" & ex.Message.ToString)
             End Try
         End With
-        trans.Commit() : objConn.Close()
 
         ' Rebinding after the save refreshes the flags and the tooltips, so the next save compares
         ' against the stored state.

@@ -125,7 +125,7 @@ End Class
 
 ''' <summary>One client's session: its SQLite connection, transaction and the tokens of the reply being built.</summary>
 Partial Public Class Session
-  Public Db As SqliteConnection, TranCount As Integer, TranId As Long, NoCount As Boolean, LastError As String
+  Public Db As SqliteConnection, InSavepoint As Boolean, TranCount As Integer, TranId As Long, NoCount As Boolean, LastError As String
   Public Out As New Buf, LastDone As Long = -1, InProc As Boolean
   Shared ReadOnly Errs As String() = {"no such table: (?:main\.)?([^'\s]+)", "208", "Invalid object name '$1'.",
     "(?:UNIQUE|PRIMARY KEY) constraint failed: (\w+)\.", "2627", "Violation of PRIMARY KEY constraint 'PK_$1'. Cannot insert duplicate key in object 'dbo.$1'.",
@@ -154,6 +154,7 @@ Partial Public Class Session
 
   ''' <summary>A command for SQL text, binding each @name it uses from the parameters (names match case-insensitively).</summary>
   Function Cmd(sql As String, pars As Dictionary(Of String, Object)) As SqliteCommand
+    If TranCount > 0 AndAlso Not InSavepoint Then NonQuery("SAVEPOINT s" & Spid) : InSavepoint = True
     Dim c = Db.CreateCommand(), v As Object = Nothing
     c.CommandText = sql
     For Each t In TSql.Lex(sql).Where(Function(x) x.K = "v"c AndAlso Not x.T.StartsWith("@@"))
@@ -251,8 +252,7 @@ Partial Public Class Session
 
   Sub BeginTran()
     If TranCount = 0 Then
-      NonQuery("SAVEPOINT s" & Spid)
-      TranId += 1 : EnvTran(8, TranId, 0)
+      TranId += 1 : EnvTran(8, TranId, 0)   ' the savepoint is taken at the transaction's first statement
     End If
     TranCount += 1
   End Sub
@@ -266,7 +266,8 @@ Partial Public Class Session
 
   ''' <summary>Commits (releases) or rolls back this client's savepoint, if it still stands.</summary>
   Sub EndSavepoint(commit As Boolean)
-    If AutoCommit() Then Return
+    If Not InSavepoint OrElse AutoCommit() Then InSavepoint = False : Return
+    InSavepoint = False
     Try
       If Not commit Then NonQuery("ROLLBACK TO s" & Spid)
       NonQuery("RELEASE s" & Spid)
@@ -276,7 +277,7 @@ Partial Public Class Session
 
   ''' <summary>After an error: when SQLite ended the transaction itself, tell the client it was rolled back.</summary>
   Sub SyncTran()
-    If TranCount > 0 AndAlso AutoCommit() Then TranCount = 0 : EnvTran(10, 0, TranId)
+    If TranCount > 0 AndAlso InSavepoint AndAlso AutoCommit() Then TranCount = 0 : InSavepoint = False : EnvTran(10, 0, TranId)
   End Sub
 
   ''' <summary>ENVCHANGE begin (8), commit (9) or rollback (10) with the 8-byte transaction descriptor.</summary>
