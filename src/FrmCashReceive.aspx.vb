@@ -289,7 +289,7 @@ Partial Public Class FrmCashReceive
             If DataGrid1.Items.Count > 0 Then
                 CheckGrid1IndexValide()
                 If strAddNo <> Nothing Then
-                    MoveToCurrentData(strAddNo, parCsCode:="'" & CType(DataGrid1.Items(DataGrid1.SelectedIndex).FindControl("LBSort"), Label).ToolTip & "'")
+                    MoveToCurrentData(strAddNo, parCsCode:="'" & CType(DataGrid1.Items(DataGrid1.SelectedIndex).FindControl("LBSort"), Label).ToolTip.Split(",")(0) & "'")
                     strAddNo = Nothing
                 Else
                     GetCurrentData(CType(CType(DataGrid1.Items(DataGrid1.SelectedIndex).FindControl("LBCsmNo"), Label).ToolTip, Integer), parCsCode:="'" & CType(DataGrid1.Items(DataGrid1.SelectedIndex).FindControl("LBSort"), Label).ToolTip.Split(",")(0) & "'")
@@ -718,7 +718,7 @@ Partial Public Class FrmCashReceive
             If matchingRows.Length > 0 Then
                 SortCode = matchingRows(0)("csCode") & ""
             End If
-            DB.Cash.DAT.CtrlSet.DeleteCashOrderNoData(SortCode, 0, 0, intDefYear, TBCsmNo.ToolTip)
+            DB.Cash.DAT.CtrlSet.DeleteCashOrderNoData(SortCode, 0, strCsmKind, intDefYear, TBCsmNo.ToolTip)
             '完成交易更新資料庫
             myTrans.Commit()
             UpdateDeleteData = "Y"
@@ -814,7 +814,7 @@ Partial Public Class FrmCashReceive
 
                 CsCod = ""
                 CsCod = ddl_SortList.SelectedValue
-                CnOrd = DB.Cash.DAT.CtrlSet.GetMaxCnOrderNoData("0", 0, strDefUserName, intDefYear, CsCod, ddl_cashRoster.SelectedValue)
+                CnOrd = DB.Cash.DAT.CtrlSet.GetMaxCnOrderNoData("0", strCsmKind, strDefUserName, intDefYear, CsCod, ddl_cashRoster.SelectedValue)
                 DB.Cash.DAT.CtrlSet.InsertCashOrderNoData(CsCod, "0", strCsmKind, TBCsmNo.ToolTip, intDefYear, CnOrd)
 
                 With objGrid2DT
@@ -1076,8 +1076,6 @@ Partial Public Class FrmCashReceive
             If mGroupNo <> "" Then
                 objCbox.Disabled = True
                 objCbox.Attributes.Add("title", "已開傳票:" & mGroupNo & "。無法異動!")
-            Else
-                objCbox.Disabled = False
             End If
 
             objCbox.Attributes.Add("alt", DataBinder.Eval(e.Item.DataItem, "acmWordNum"))
