@@ -117,7 +117,7 @@ Partial Public Class FrmCashReturn
                 If DataGrid1.Items.Count > 0 Then
                     CheckGrid1IndexValide()
                     If strAddNo <> 0 Then
-                        MoveToCurrentData(strAddNo, Nothing, Nothing, Nothing, Nothing, "'" & CType(DataGrid1.Items(DataGrid1.SelectedIndex).FindControl("LBSort"), Label).ToolTip & "'")
+                        MoveToCurrentData(strAddNo, Nothing, Nothing, Nothing, Nothing, "'" & CType(DataGrid1.Items(DataGrid1.SelectedIndex).FindControl("LBSort"), Label).ToolTip.Split(",")(0) & "'")
                         strAddNo = 0
                     Else
                         GetCurrentData(DataGrid1.Items(DataGrid1.SelectedIndex).Cells(2).Text, parCsCode:="'" & CType(DataGrid1.Items(DataGrid1.SelectedIndex).FindControl("LBSort"), Label).ToolTip.Split(",")(0) & "'")
