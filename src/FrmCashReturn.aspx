@@ -153,7 +153,7 @@ function fnOpenScan() {
       <ItemTemplate><asp:Label ID="lab_oulOutlayName" runat="server" Text='<%# Eval("oulOutlayName") %>' /></ItemTemplate>
     </asp:TemplateColumn>
     <asp:TemplateColumn HeaderText="撥還批號">
-      <ItemTemplate><asp:Label ID="lbAcpGroupNo" runat="server" Text='<%# If(Eval("OrderFlag") & "" = "1", "", Eval("acpGroupNo")) %>' />
+      <ItemTemplate><asp:Label ID="lbAcpGroupNo" runat="server" Text='<%# Eval("acpGroupNo") %>' />
         <span style="display:none">
           <asp:Label ID="LBdgAcmYear" runat="server" Text='<%# Eval("acmYear") %>' /><asp:Label ID="LBdgAcmNo" runat="server" Text='<%# Eval("acmNo") %>' />
           <asp:Label ID="LBdgAcvNo" runat="server" Text='<%# Eval("acvNo") %>' /><asp:Label ID="LBdgAcmNo1" runat="server" Text='<%# Eval("acmNo1") %>' />
