@@ -23,7 +23,7 @@ Public Module TestData
 
     ''' <summary>A custodian: a category and a roster of a cash kind kept by a person (by name).</summary>
     Public Sub AddCustodian(ByVal kind As String, ByVal usrName As String, ByVal csCode As String, ByVal crCode As String, Optional ByVal unitPass As String = "0")
-        Sql("DELETE FROM cashSort WHERE csCode=@cs; INSERT INTO cashSort (csCode, csName) VALUES (@cs, @csn);" &
+        Sql("DELETE FROM cashSort WHERE csCode=@cs; INSERT INTO cashSort (csCode, csName, csKind) VALUES (@cs, @csn, @k);" &
             "DELETE FROM cashRoster WHERE crCode=@cr; INSERT INTO cashRoster (crCode, crName) VALUES (@cr, @crn);" &
             "DELETE FROM cashKindUser WHERE cskKind=@k AND cskUser=@u AND csCode=@cs;" &
             "INSERT INTO cashKindUser (cskKind, cskUser, csCode, crCode, cskStatus, cskUnitPassFlag) VALUES (@k, @u, @cs, @cr, '1', @up)",
