@@ -3,13 +3,14 @@
 # user's own processes, and prints the URL.   ./start.sh [port]      ./start.sh stop
 # Settings: PORT (site, default 8080), DB_PORT (SQL Server stand-in, the port of src/Web.config: 14330),
 # RUN (run folder, default ./run), DB (stand-in's SQLite file, default $RUN/cash.db; ":memory:" for memory).
+# FCGI_PORT (FastCGI server, default the site port + 1).
 set -e
 cd "$(dirname "$0")"
 ROOT=$PWD
 RUN=${RUN:-$ROOT/run}
 PORT=${1:-${PORT:-8080}}
 DB_PORT=${DB_PORT:-$(sed -n 's/.*Data Source=127\.0\.0\.1,\([0-9]*\).*/\1/p' src/Web.config | head -1)}
-FCGI_PORT=$((PORT + 1))
+FCGI_PORT=${FCGI_PORT:-$((PORT + 1))}
 export MONO_IOMAP=all
 
 stop() {
