@@ -1,3 +1,4 @@
+' Part of the SQL Server stand-in (see Tds.vb): runs statements on SQLite, types result columns, transactions.
 Imports System.IO
 Imports System.Text
 Imports System.Text.RegularExpressions

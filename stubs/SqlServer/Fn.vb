@@ -1,3 +1,4 @@
+' Part of the SQL Server stand-in (see Tds.vb): the T-SQL functions SQLite lacks, and value conversions.
 Imports System.Globalization
 Imports System.Text
 Imports System.Text.RegularExpressions

@@ -1,3 +1,4 @@
+' Part of the SQL Server stand-in (see Tds.vb): splits T-SQL batches and rewrites the forms SQLite lacks.
 Imports System.Text
 Imports System.Text.RegularExpressions
 
