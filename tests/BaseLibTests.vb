@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Web
 Imports System.Web.SessionState
 Imports ToolsFun
 

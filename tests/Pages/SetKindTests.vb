@@ -1,5 +1,4 @@
 Imports System.Globalization
-Imports System.Linq
 Imports System.Text.RegularExpressions
 
 ''' <summary>FrmSetKind (custodian assignment) driven over HTTP: browse/sort/page, find, add, edit, delete, switch kind.</summary>
