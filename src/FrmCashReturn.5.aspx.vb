@@ -202,8 +202,6 @@ Partial Public Class FrmCashReturn
             If strAcpGroupNo <> "" Then
                 FKeyBox.Disabled = True
                 FKeyBox.Attributes.Add("title", "已存在撥還批號:" & strAcpGroupNo & "裡。無法異動!")
-            Else
-                FKeyBox.Disabled = False
             End If
 
             Select Case strModFlag

@@ -211,4 +211,11 @@ Public Class CashReturnMakerTests
         Next
         Assert.Equal("CASH21:FalseFalseTrueTrueTrue,CASH25:FalseTrueTrueFalseTrue,CASH24:TrueFalseFalseFalseTrue", String.Join(",", seen))
     End Sub
+    <Fact> Public Sub LocksLinesThatCannotBeReturned()
+        Dim c As PageClient = Maker("L", 10901, 10902)
+        Sql("DELETE FROM actPlan WHERE plnPlanCode='R4P';INSERT INTO actPlan (plnPlanCode,plnPlanName) VALUES ('R4P','計畫R4');UPDATE actVoucher SET plnPlanCode='R4P' WHERE acmYear=@y AND acmNo=10902", "@y", Y)
+        c.Post("BtnAdd")
+        Assert.DoesNotContain("disabled", Regex.Match(c.Html, "<input[^>]*alt=""R4W10901""[^>]*>").Value)
+        Assert.Contains("disabled=""disabled"" title=""未設定計畫或用途別名稱，無法支領""", Regex.Match(c.Html, "<input[^>]*alt=""R4W10902""[^>]*>").Value)
+    End Sub
 End Class
