@@ -2,6 +2,7 @@
 <html>
 <head><meta charset="utf-8" /><title>依傳票號碼查詢</title>
 <script type="text/javascript">
+if(!('runtimeStyle' in document.documentElement))Object.defineProperty(HTMLElement.prototype,'runtimeStyle',{get:function(){return this.style;}});
 function fnGetInfo(v){var o=window.opener;if(o&&!o.closed&&o.fnGetInfo)o.fnGetInfo(v);}
 </script>
 </head>
