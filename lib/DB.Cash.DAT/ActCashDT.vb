@@ -24,15 +24,6 @@ Namespace DB.Cash.DAT
                 CsOf("M", "1") & " AS csCode, M.crCode AS crCode0, ISNULL(M.csmPassFlag,'0') AS csmPassFlag, CONVERT(varchar(10),M.csmPassDate,111) AS csmPassDate, M.csmPassTime, M.csmPassUser, ISNULL(M.csmUnitPassFlag,'0') AS csmUnitPassFlag, CONVERT(varchar(10),M.csmUnitPassDate,111) AS csmUnitPassDate, M.csmUnitPassUser, M.csmVisaNo, M.csmCreateUser, M.csmCreateDate, M.csmUpdateUser, M.csmUpdateDate FROM cashMain1 M) X LEFT JOIN cashSort S ON S.csCode=X.csCode)"
         End Function
 
-        ''' <summary>SQL: the ten line keys of a equal to those of b.</summary>
-        Friend Function Keys(ByVal a As String, ByVal b As String) As String
-            Dim s As New List(Of String)
-            For Each c As String In {"acmYear", "acmNo", "acvNo", "acmNo1", "acvNo1", "acmNo2", "acvNo2", "acpPayYear", "acpPayNo", "acvSubNo"}
-                s.Add(a & "." & c & "=" & b & "." & c)
-            Next
-            Return String.Join(" AND ", s)
-        End Function
-
         ''' <summary>" AND col IN (list)" when the quoted list is not empty.</summary>
         Friend Function InList(ByVal col As String, ByVal list As String) As String
             Return If(list & "" <> "", " AND " & col & " IN (" & list & ")", "")

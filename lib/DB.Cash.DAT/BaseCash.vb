@@ -5,8 +5,6 @@ Namespace DB.Cash.DAT
     ''' <summary>Writes cash-in records, draws (cashMain/cashDtl) and return batches (cashMain1/cashDtl1).</summary>
     Public Class BaseCash
 
-        Private Const KeyW As String = " WHERE csmYear=@y AND csmNo=@n"
-
         ''' <summary>Adds a cash-in record; "Y" when written.</summary>
         Public Shared Function InsertCashInData(parCinYear As Integer, parCinNo As Integer, parCsmYear As Integer, parCsmNo As Integer, parCinDate As Object, parCinMoney As Double, parCinMemo As String, Optional p8 As Object = Nothing, Optional parCreateUser As String = Nothing, Optional p10 As Object = Nothing, Optional parUpdateUser As String = Nothing, Optional parSqlCm As SqlCommand = Nothing, Optional parSqlTrans As SqlTransaction = Nothing) As String
             LibSql.Exec("INSERT INTO cashIn (cinYear,cinNo,csmYear,csmNo,cinDate,cinMoney,cinMemo,cinCreateUser,cinCreateDate,cinUpdateUser,cinUpdateDate) VALUES (@y,@n,@sy,@sn,@d,@m,@memo,@cu,@t,@uu,@t)", parSqlCm, Nothing, parSqlTrans,

@@ -5,8 +5,6 @@ Namespace DB.Cash.DAT
     ''' <summary>Sets and withdraws the accounting (pass) and unit approvals of return batches and their lines.</summary>
     Public Class BaseFun
 
-        Private Const KeyW As String = " WHERE csmYear=@y AND csmNo=@n"
-
         ''' <summary>Accounting approval of a batch; with AutoPass "1" the unit approval follows it, else it takes parUnitFlag; a blank voucher number clears the batch's.</summary>
         Public Shared Sub UpdateAccPassFlag(parYear As Integer, parCsmNo As Integer, parFlag As String, parDate As Object, parUser As String, parVisaNo As String, parSqlCn As SqlConnection, parSqlCm As SqlCommand, parSqlTrans As SqlTransaction, Optional parAutoPass As String = Nothing, Optional parUnitFlag As String = Nothing)
             Dim sql As String = "UPDATE cashMain1 SET csmPassFlag=@f,csmPassDate=@d,csmPassTime=@t,csmPassUser=@u"

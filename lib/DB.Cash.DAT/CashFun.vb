@@ -5,12 +5,21 @@ Namespace DB.Cash.DAT
     ''' <summary>Batch numbers of the return batches, and SQL pieces shared by the cash writers.</summary>
     Public Module CashFun
 
-        ''' <summary>Joins a batch line D to its payment line V on the ten keys.</summary>
-        Friend Const K10 As String = " V.acmYear=D.acmYear AND V.acmNo=D.acmNo AND V.acvNo=D.acvNo AND V.acmNo1=D.acmNo1 AND V.acvNo1=D.acvNo1 AND V.acmNo2=D.acmNo2 AND V.acvNo2=D.acvNo2 AND V.acpPayYear=D.acpPayYear AND V.acpPayNo=D.acpPayNo AND V.acvSubNo=D.acvSubNo "
+        ''' <summary>Selects one draw or batch (csmYear, csmNo) by @y and @n.</summary>
+        Friend Const KeyW As String = " WHERE csmYear=@y AND csmNo=@n"
         ''' <summary>The ten key columns, their parameters @k1..@k10, and a match on them.</summary>
         Friend Const KCols As String = "acmYear,acmNo,acvNo,acmNo1,acvNo1,acmNo2,acvNo2,acpPayYear,acpPayNo,acvSubNo"
         Friend Const KVals As String = "@k1,@k2,@k3,@k4,@k5,@k6,@k7,@k8,@k9,@k10"
         Friend Const KWhere As String = " acmYear=@k1 AND acmNo=@k2 AND acvNo=@k3 AND acmNo1=@k4 AND acvNo1=@k5 AND acmNo2=@k6 AND acvNo2=@k7 AND acpPayYear=@k8 AND acpPayNo=@k9 AND acvSubNo=@k10 "
+
+        ''' <summary>SQL: the ten line keys of a equal to those of b.</summary>
+        Friend Function Keys(ByVal a As String, ByVal b As String) As String
+            Dim s As New List(Of String)
+            For Each c As String In KCols.Split(","c)
+                s.Add(a & "." & c & "=" & b & "." & c)
+            Next
+            Return String.Join(" AND ", s)
+        End Function
 
         ''' <summary>The name/value pairs of more, then @k1..@k10 with the ten keys.</summary>
         Friend Function KPars(keys() As Object, ParamArray more() As Object) As Object()

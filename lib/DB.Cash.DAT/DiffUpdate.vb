@@ -5,11 +5,9 @@ Namespace DB.Cash.DAT
     ''' <summary>Recomputes the count and totals of a draw (suffix "") or return batch (suffix "1") from its lines.</summary>
     Public Class DiffUpdate
 
-        Private Const KeyW As String = " WHERE csmYear=@y AND csmNo=@n"
-
         ''' <summary>Line money of the batch: FROM cashDtl{s} D JOIN actPayVisa V ... WHERE the batch.</summary>
         Private Shared Function Lines(s As String) As String
-            Return " FROM cashDtl" & s & " D JOIN actPayVisa V ON" & K10 & "WHERE D.csmYear=@y AND D.csmNo=@n"
+            Return " FROM cashDtl" & s & " D JOIN actPayVisa V ON " & Keys("V", "D") & " WHERE D.csmYear=@y AND D.csmNo=@n"
         End Function
 
         ''' <summary>Sets count and money from the lines and returns them as CNT and totalMoney.</summary>
