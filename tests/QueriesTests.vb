@@ -3,10 +3,6 @@ Imports DB.Cash.DAT
 ' Rules of the cash lists (ActCashDT, ActCashVal, SearchAcmWordNum); each test keeps to its own year.
 Public Class QueriesTests
 
-    Private Shared Sub Sql(ByVal s As String)
-        ToolsFun.LibSql.Exec(s, Nothing, Nothing, Nothing)
-    End Sub
-
     ' One payment line (voucher y/no, line 1, payment y/no) with its voucher number.
     Private Shared Sub PayLine(ByVal y As Integer, ByVal no As Integer, ByVal word As String, Optional ByVal user As String = "U1")
         Sql($"INSERT INTO actMain (acmYear,acmNo,acmWordNum,acmWorkUserNo) VALUES ({y},{no},'{word}','{user}')")

@@ -3,10 +3,6 @@ Imports DB.Cash.DAT
 ''' <summary>Rules of CtrlSet / CashKind: category and roster lists, kind users, order numbers, pass users.</summary>
 Public Class SettingsTests
 
-    Private Shared Sub Sql(ByVal s As String)
-        ToolsFun.LibSql.Exec(s, Nothing, Nothing, Nothing)
-    End Sub
-
     ''' <summary>Runs a write on a connection and transaction of its own, as the pages do, and commits.</summary>
     Private Shared Function InTran(ByVal f As Func(Of SqlConnection, SqlTransaction, String)) As String
         Using cn As SqlConnection = ToolsFun.MsDbFun.NewConn()

@@ -4,10 +4,6 @@ Imports DB.Cash.DAT
 ''' <summary>Cash writes: batches, lines, totals, approvals, batch numbers and the accounting vouchers.</summary>
 Public Class WritesTests
 
-    Private Shared Sub X(sql As String)
-        LibSql.Exec(sql, Nothing, Nothing, Nothing)
-    End Sub
-
     Private Shared Function V(sql As String) As String
         Return LibSql.Scalar(sql, Nothing, Nothing, Nothing) & ""
     End Function
@@ -20,14 +16,14 @@ Public Class WritesTests
     ''' <summary>Clears batch n of year 113 and puts payment lines a and b (pay 113/1) with their money.</summary>
     Private Shared Sub Setup(n As Integer, a As Integer, ma As Integer, b As Integer, mb As Integer)
         For Each t As String In {"cashMain", "cashDtl", "cashMain1", "cashDtl1"}
-            X("DELETE FROM " & t & " WHERE csmYear=113 AND csmNo=" & n)
+            Sql("DELETE FROM " & t & " WHERE csmYear=113 AND csmNo=" & n)
         Next
-        X("DELETE FROM Visa2Tbl113 WHERE hfp_CsmNo=" & n)
+        Sql("DELETE FROM Visa2Tbl113 WHERE hfp_CsmNo=" & n)
         For Each k As Integer In {a, b}
-            X("DELETE FROM actPayVisa WHERE acmYear=113 AND acmNo=" & k)
-            X("DELETE FROM actPay WHERE acmYear=113 AND acmNo=" & k)
-            X("INSERT INTO actPay (acmYear,acmNo,acpPayYear,acpPayNo) VALUES (113," & k & ",113,1)")
-            X("INSERT INTO actPayVisa (acmYear,acmNo,acvNo,acpPayYear,acpPayNo,acvPassMoney) VALUES (113," & k & ",1,113,1," & If(k = a, ma, mb) & ")")
+            Sql("DELETE FROM actPayVisa WHERE acmYear=113 AND acmNo=" & k)
+            Sql("DELETE FROM actPay WHERE acmYear=113 AND acmNo=" & k)
+            Sql("INSERT INTO actPay (acmYear,acmNo,acpPayYear,acpPayNo) VALUES (113," & k & ",113,1)")
+            Sql("INSERT INTO actPayVisa (acmYear,acmNo,acvNo,acpPayYear,acpPayNo,acvPassMoney) VALUES (113," & k & ",1,113,1," & If(k = a, ma, mb) & ")")
         Next
     End Sub
 
@@ -69,7 +65,7 @@ Public Class WritesTests
         Dim dt As DataTable = DiffUpdate.UpdateCashCntMoneyDT(113, 7201, "")
         Assert.Equal("2|100", dt.Rows(0)("CNT") & "|" & Val(dt.Rows(0)("totalMoney")))
         ' A payment line that is gone drops out of the draw while it is edited.
-        X("DELETE FROM actPayVisa WHERE acmYear=113 AND acmNo=7202")
+        Sql("DELETE FROM actPayVisa WHERE acmYear=113 AND acmNo=7202")
         Assert.Equal(0, BIZ.Cash.DAT.CachChange.CheckDiffrenceData("0", 113, 7201, "", "add"))
         Assert.Equal(1, BIZ.Cash.DAT.CachChange.CheckDiffrenceData("0", 113, 7201))
         dt = DiffUpdate.UpdateCashCntMoneyDT(113, 7201, "", Nothing, Nothing, Nothing)
@@ -105,7 +101,7 @@ Public Class WritesTests
 
     <Fact>
     Public Sub NextBatchNumberAndItsCheck()
-        X("DELETE FROM cashMain1 WHERE csmYear=98")
+        Sql("DELETE FROM cashMain1 WHERE csmYear=98")
         Dim chk As Boolean = False
         Assert.Equal("0980001", GetNewCsmBatchNo(98, chk, Nothing, Nothing))
         Assert.True(chk)
