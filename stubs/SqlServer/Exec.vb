@@ -127,6 +127,8 @@ End Class
 ''' <summary>One client's session: its SQLite connection, transaction and the tokens of the reply being built.</summary>
 Partial Public Class Session
   Public Db As SqliteConnection, InSavepoint As Boolean, TranCount As Integer, TranId As Long, NoCount As Boolean, LastError As String
+  ''' <summary>The client whose request runs now (requests run one at a time, under Program.Gate).</summary>
+  Public Shared Current As Session
   Public Out As New Buf, LastDone As Long = -1, InProc As Boolean
   Shared ReadOnly Errs As String() = {"no such table: (?:main\.)?([^'\s]+)", "208", "Invalid object name '$1'.",
     "(?:UNIQUE|PRIMARY KEY) constraint failed: (\w+)\.", "2627", "Violation of PRIMARY KEY constraint 'PK_$1'. Cannot insert duplicate key in object 'dbo.$1'.",
@@ -141,10 +143,7 @@ Partial Public Class Session
     Db = New SqliteConnection(Program.ConnStr)
     Db.Open()
     NonQuery("PRAGMA busy_timeout=30000")
-    If Program.MemDb Then NonQuery("PRAGMA read_uncommitted=1")
-    Fn.Register(Db, Me)
-    ' an ATTENTION (cancel) from the client interrupts a running statement
-    If Client IsNot Nothing Then SQLitePCL.raw.sqlite3_progress_handler(Db.Handle, 10000, Function(u) If(Client.Client.Poll(0, Net.Sockets.SelectMode.SelectRead), 1, 0), Nothing)
+    Fn.Register(Db)
   End Sub
 
   Sub NonQuery(sql As String)

@@ -120,10 +120,10 @@ Public Module Fn
   End Function
 
   ''' <summary>Registers the T-SQL functions that SQLite lacks.</summary>
-  Sub Register(db As SqliteConnection, ses As Session)
+  Sub Register(db As SqliteConnection)
     db.CreateFunction("getdate", Function() FmtDt(DateTime.Now))
     db.CreateFunction("newid", Function() Guid.NewGuid().ToString().ToUpperInvariant())
-    db.CreateFunction("tsql_trancount", Function() CLng(ses.TranCount))
+    db.CreateFunction("tsql_trancount", Function() CLng(If(Session.Current?.TranCount, 0)))
     db.CreateFunction(Of Object, Object)("len", Function(a) If(IsNull(a), Nothing, CObj(CLng(Str(a).TrimEnd().Length))))
     For Each nm In {"year", "month", "day"}
       db.CreateFunction(Of Object, Object)(nm, Function(a) Part(nm, a))
