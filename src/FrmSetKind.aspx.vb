@@ -330,9 +330,9 @@ Public Class FrmSetKind
     Sub get_Selected()
         Try
             Dim gi As DataGridItem = grid_Main.Items(grid_Main.SelectedIndex)
-            ddl_cskUser.SelectedValue = DirectCast(gi.FindControl("lab_cskUser"), Label).Text
-            ddl_Sort.SelectedValue = DirectCast(gi.FindControl("lab_csCode"), Label).ToolTip
-            ddl_Roster.SelectedValue = DirectCast(gi.FindControl("lab_crCode"), Label).ToolTip
+            ddl_cskUser.SelectedValue = ddl_cskUser.Items.FindByValue(DirectCast(gi.FindControl("lab_cskUser"), Label).Text).Value
+            ddl_Sort.SelectedValue = ddl_Sort.Items.FindByValue(DirectCast(gi.FindControl("lab_csCode"), Label).ToolTip).Value
+            ddl_Roster.SelectedValue = ddl_Roster.Items.FindByValue(DirectCast(gi.FindControl("lab_crCode"), Label).ToolTip).Value
         Catch
             set_Butten(grid_Main, "DEF")
             Response.Write("<b><font color=red>Sorry, couldn't find</font></b>")

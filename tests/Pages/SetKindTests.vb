@@ -12,11 +12,12 @@ Public Class SetKindTests
         AddPerson(usrNo, usrName, "K01", "設定課")
     End Sub
 
-    ''' <summary>n filler rows "K填.." in the kind.</summary>
+    ''' <summary>n filler rows "K填.." in the kind, of persons of that name.</summary>
     Private Shared Sub Fill(ByVal kind As String, ByVal n As Integer)
         Sql("DELETE FROM cashKindUser WHERE cskKind=@k AND cskUser LIKE 'K填%'", "@k", kind)
         For i As Integer = 1 To n
             Add(kind, "K填" & i.ToString("00"), "K1", "K1")
+            AddPerson("K填" & i.ToString("00"), "K填" & i.ToString("00"), "K01", "設定課")
         Next
     End Sub
 
@@ -130,10 +131,34 @@ Public Class SetKindTests
         p.Get("FrmSetKind.aspx?MenuID=CASH61")
         Find(p, "K設定丁")
         p.Post("btn_edit")
+        Assert.Contains("<select name=""ddl_cskUser"" disabled=""disabled""", p.Html)    ' locked: a browser can't change it
         Pick(p, "K設定丁", "K2", "K2")
         p.Post("btn_update")
         Assert.Equal("已更新!", p.Messages().Single())
         Assert.Equal("K2K2", String.Concat(KindRows("0", "K設定丁").Rows(0).ItemArray.Skip(1)))
+    End Sub
+
+    ''' <summary>A row of a person who has left (not in the list) is not taken for another person's row.</summary>
+    <Fact>
+    Public Sub SelectRowOfPersonWhoLeft()
+        Setup("KG", "K設定庚", "0")
+        Add("0", "K設定庚", "K1", "K1")
+        Dim p As New PageClient("KG")
+        Sql("UPDATE basUser SET usrStopDate=GETDATE() WHERE usrNo='KG'")
+        p.Get("FrmSetKind.aspx?MenuID=CASH61")
+        Find(p, "K設定庚")
+        Assert.Contains("Sorry, couldn't find", p.Html)
+        Assert.Matches("name=""btn_delete""[^>]*disabled", p.Html)
+    End Sub
+
+    ''' <summary>A page opened without a menu row says so, in a response that declares its charset.</summary>
+    <Fact>
+    Public Sub NoMenuIsRefused()
+        AddPerson("KH", "K設定辛", "K01", "設定課")
+        Dim p As New PageClient("KH")
+        p.Get("FrmSetKind.aspx")
+        Assert.Equal("您沒有權限進入此單元。", p.Messages().Single())
+        Assert.StartsWith("<meta charset=""utf-8"">", p.Html)
     End Sub
 
     ''' <summary>Deletes the only row of the last page (full-width name sorts last): the page before shows.</summary>

@@ -14,6 +14,7 @@ Public Class PageClient
     Public Url As Uri
     Public Fields As New Dictionary(Of String, String)
     Private buttons As New HashSet(Of String)
+    Private disabled As New HashSet(Of String)
 
     Public Sub New(Optional ByVal userNo As String = Nothing)
         http = New HttpClient(New HttpClientHandler With {.CookieContainer = New CookieContainer, .AllowAutoRedirect = True})
@@ -31,6 +32,7 @@ Public Class PageClient
         f("__EVENTTARGET") = eventTarget
         f("__EVENTARGUMENT") = ""
         If button IsNot Nothing Then f(button) = "x"
+        For Each name As String In disabled : f.Remove(name) : Next    ' a browser posts no disabled field
         Dim action As String = WebUtility.HtmlDecode(Regex.Match(Html, "<form[^>]*action=""([^""]*)""").Groups(1).Value)
         Return Take(http.PostAsync(New Uri(Url, action), New FormUrlEncodedContent(f)).Result)
     End Function
@@ -38,14 +40,16 @@ Public Class PageClient
     Private Function Take(ByVal r As HttpResponseMessage) As String
         Html = r.Content.ReadAsStringAsync().Result
         Url = r.RequestMessage.RequestUri
-        Fields.Clear()
+        Fields.Clear() : disabled.Clear()
         For Each m As Match In Regex.Matches(Html, "<input\s[^>]*>", RegexOptions.IgnoreCase)
             Dim name As String = Attr(m.Value, "name"), type As String = Attr(m.Value, "type").ToLower()
             If name = "" OrElse type = "submit" OrElse type = "button" OrElse type = "image" Then Continue For
             If (type = "checkbox" OrElse type = "radio") AndAlso Not m.Value.Contains("checked") Then Continue For
+            If m.Value.Contains("disabled=") Then disabled.Add(name)
             Fields(name) = If(type = "checkbox" AndAlso Attr(m.Value, "value") = "", "on", Attr(m.Value, "value"))
         Next
         For Each m As Match In Regex.Matches(Html, "<select\s[^>]*name=""([^""]+)""[^>]*>(.*?)</select>", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            If m.Value.Substring(0, m.Value.IndexOf(">"c)).Contains("disabled=") Then disabled.Add(WebUtility.HtmlDecode(m.Groups(1).Value))
             Dim opt As Match = Regex.Match(m.Groups(2).Value, "<option[^>]*selected[^>]*>", RegexOptions.IgnoreCase)
             If Not opt.Success Then opt = Regex.Match(m.Groups(2).Value, "<option[^>]*>", RegexOptions.IgnoreCase)
             If opt.Success Then Fields(WebUtility.HtmlDecode(m.Groups(1).Value)) = Attr(opt.Value, "value")
