@@ -83,7 +83,11 @@ Public Class CashInTests
         Setup("IB", "I3")
         Dim a As Integer = Batch("IB", "I3", 300), b As Integer = Batch("IB", "I3", 400)
         Cin("IB", "I3", b, 400, New Date(Now.Year, 1, 15))
+        Dim c As Integer = Batch("IB", "I3", 500)
+        Cin("IB", "I3", c, 500, Today) : Cin("IB", "I3", 0, 900, Today)    ' an opening allotment (no batch) in the same month
         Dim p = Open("IB")
+        Pick(p, "TBSearchSql", "I" & c)
+        Assert.Equal({Now.Month.ToString(), "2", c.ToString(), "500"}, {p.Fields("DDLSortMonth"), p.Fields("DDLSortStatus"), p.Fields("TBCsmNo"), p.Fields("TBCinMoney")})
         Pick(p, "TBSearchSql", "I" & b)
         Assert.Equal({"1", "2", b.ToString(), "400"}, {p.Fields("DDLSortMonth"), p.Fields("DDLSortStatus"), p.Fields("TBCsmNo"), p.Fields("TBCinMoney")})
         Pick(p, "TBSearchSql", "I" & a)
