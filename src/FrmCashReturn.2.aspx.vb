@@ -117,7 +117,7 @@ Partial Public Class FrmCashReturn
                 If DataGrid1.Items.Count > 0 Then
                     CheckGrid1IndexValide()
                     If strAddNo <> 0 Then
-                        MoveToCurrentData(strAddNo, Nothing, Nothing, Nothing, Nothing, "'" & CType(DataGrid1.Items(DataGrid1.SelectedIndex).FindControl("LBSort"), Label).ToolTip.Split(",")(0) & "'")
+                        MoveToCurrentData(strAddNo, Nothing, Nothing, Nothing, Nothing, tmpUserList)
                         strAddNo = 0
                     Else
                         GetCurrentData(DataGrid1.Items(DataGrid1.SelectedIndex).Cells(2).Text, parCsCode:="'" & CType(DataGrid1.Items(DataGrid1.SelectedIndex).FindControl("LBSort"), Label).ToolTip.Split(",")(0) & "'")
@@ -388,6 +388,7 @@ Partial Public Class FrmCashReturn
 
             BtnSaveStatus()
         Else
+            FromScanFlag = True     'the lines stay as the user left them
             Show(strMsg)
         End If
     End Sub
@@ -425,8 +426,9 @@ Partial Public Class FrmCashReturn
     End Sub
 
     Private Sub BindGrid1Data(Optional ByVal parCsmNo As Integer = 0, Optional ByVal parCsmSDate As String = Nothing, Optional ByVal parCsmEDate As String = Nothing, Optional ByVal parCsmCnt As Integer = 0, Optional ByVal parCsmMemo As String = Nothing, Optional ByVal parSelectTxt As String = Nothing, Optional ByVal parWhereTxt As String = Nothing, Optional ByVal parOrderTxt As String = Nothing, Optional ByVal parCreateUser As String = Nothing, Optional ByVal parCsCode As String = Nothing)
+        parWhereTxt = XSSHtmlEncode(TBFindSql.Value, 0)
         If ddl_PassFlag.SelectedValue <> Nothing Then
-            parWhereTxt = XSSHtmlEncode(TBFindSql.Value, 0) + " AND ISNULL(csmPassFlag,'0') ='" + XSSHtmlEncode(ddl_PassFlag.SelectedValue, 0) + "' "
+            parWhereTxt += " AND ISNULL(csmPassFlag,'0') ='" + XSSHtmlEncode(ddl_PassFlag.SelectedValue, 0) + "' "
         End If
         Dim dt As DataTable = LoadGrid1Data(parCsmNo, parCsmSDate, parCsmEDate, parCsmCnt, parCsmMemo, parSelectTxt, parWhereTxt, parOrderTxt, parCsmMonth:=XSSHtmlEncode(DDLSortMonth.SelectedValue, 0), parCreateUser:=parCreateUser, parCsCode:=IIf(XSSHtmlEncode(ddl_Sort.SelectedValue, 0) <> "", "'" + XSSHtmlEncode(ddl_Sort.SelectedValue, 0) + "'", parCsCode))
 

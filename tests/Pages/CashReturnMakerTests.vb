@@ -90,7 +90,6 @@ Public Class CashReturnMakerTests
         Batch("D", "R4D1", "R4D", M)
         Batch("D", "R4D2", "R4D", M, , 10201)
         Assert.Contains("TBAcmWordNum", New PageClient("R4D").Get("FrmSearchCash1.aspx"))
-        c.Fields("ddl_PassFlag") = "0" : c.Post(, "ddl_PassFlag")
         ' the where-text FrmSearchCash1's script builds for voucher R4W10201
         c.Fields("TBFindSql") = " AND EXISTS (SELECT 1 FROM cashDtl1 SD, actMain SM WHERE SD.csmYear=C1.csmYear AND SD.csmNo=C1.csmNo AND SM.acmYear=SD.acmYear AND SM.acmNo=SD.acmNo AND SM.acmWordNum LIKE '%R4W10201%')"
         c.Post("BtnSearch")
@@ -116,15 +115,17 @@ Public Class CashReturnMakerTests
     End Sub
 
     <Fact> Public Sub CreatesABatch()
+        AddCustodian("0", "還款F", "R4F2", "R4F2")
         Dim c As PageClient = Maker("F", 10401, 10402, 10403)
-        Batch("F", "R4F0", "R4F", M)
+        Batch("F", "R4F0", "R4F2", M)    ' the selected row is of another category than the new batch
         c.Get("FrmCashReturn.aspx?MenuID=CASH21")
         c.Post("BtnAdd")
         c.Post("BtnSave")
         Assert.Equal({"您尚未選取任何欲撥還的資料!"}, c.Messages())
         Save(c, "", "115/13/45", 10401, 10402)
         Assert.Equal({"撥還開始日期不得為空白。" & vbCrLf & "撥還結束日期格式錯誤。"}, c.Messages())
-        Save(c, D(M2, 1), D(M2, 9), 10401, 10402)
+        c.Fields("TBCsmSDate") = D(M2, 1) : c.Fields("TBCsmEDate") = D(M2, 9)    ' the ticks stay after a refused save
+        c.Post("BtnSave")
         Assert.Empty(c.Messages())
         Dim b As String = c.Fields("TBCsmBatchNo")
         Assert.Equal("10401:1,10402:2|" & b & "|" & b & "|", Stored(c, 10401, 10402, 10403))

@@ -124,16 +124,16 @@ Public Class CashReturnReviewTests
         Assert.Equal("請點選一筆資料。", c.Messages().Single())
         c = Open("R2A", "CASH31", 11030)
         c.Post("btnDetailPass")
-        c.Fields("TBCsmEDate") = ""
-        c.Post("BtnSave")
-        Assert.Equal("撥還結束日期不得為空白。", c.Messages().Single())
-        c.Post("BtnCancel")
-        c.Post("btnDetailPass")
-        ' Line 1 passes, line 2 is sent back with a reason.
+        Dim eDate As String = c.Fields("TBCsmEDate")
+        ' Line 1 passes, line 2 is sent back with a reason; a refused save keeps the lines as they are.
         c.Fields("DataGrid2$ctl01$CBdgPassFlag") = "on"
         c.Fields("DataGrid2$ctl01$txt_RejectCause") = "R2x"
         c.Fields("DataGrid2$ctl02$txt_RejectCause") = "R2理由"
         c.Fields("TXTpassDate") = "115/02/03"
+        c.Fields("TBCsmEDate") = ""
+        c.Post("BtnSave")
+        Assert.Equal("撥還結束日期不得為空白。", c.Messages().Single())
+        c.Fields("TBCsmEDate") = eDate
         c.Post("BtnSave")
         Assert.Empty(c.Messages())
         Assert.Equal("1,R2會計,2026/02/03,0,,,100", Head(11030))
