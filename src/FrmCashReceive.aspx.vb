@@ -289,7 +289,7 @@ Partial Public Class FrmCashReceive
             If DataGrid1.Items.Count > 0 Then
                 CheckGrid1IndexValide()
                 If strAddNo <> Nothing Then
-                    MoveToCurrentData(strAddNo, parCsCode:="'" & CType(DataGrid1.Items(DataGrid1.SelectedIndex).FindControl("LBSort"), Label).ToolTip.Split(",")(0) & "'")
+                    MoveToCurrentData(strAddNo, parCsCode:=strCsCodeList)
                     strAddNo = Nothing
                 Else
                     GetCurrentData(CType(CType(DataGrid1.Items(DataGrid1.SelectedIndex).FindControl("LBCsmNo"), Label).ToolTip, Integer), parCsCode:="'" & CType(DataGrid1.Items(DataGrid1.SelectedIndex).FindControl("LBSort"), Label).ToolTip.Split(",")(0) & "'")
@@ -463,6 +463,7 @@ Partial Public Class FrmCashReceive
             BindGrid1Data()
             BtnSaveStatus()
         Else
+            FromScanFlag = True     'the lines stay as the user left them
             ToolsFun.WebMsgFun.Show(FailKey)
         End If
     End Sub
@@ -1170,7 +1171,7 @@ Partial Public Class FrmCashReceive
                        .Rows(intLoopC)("acpPayYear") = Val(CType(DataGrid2.Items(intLoopA).FindControl("labacpPayYear"), Label).Text) And _
                        .Rows(intLoopC)("acpPayNo") = Val(CType(DataGrid2.Items(intLoopA).FindControl("labacpPayNo"), Label).Text) And _
                        .Rows(intLoopC)("acvSubNo") = Val(CType(DataGrid2.Items(intLoopA).FindControl("labacvSubNo"), Label).Text) Then
-                        If objCbox IsNot Nothing Then
+                        If objCbox IsNot Nothing AndAlso Not objCbox.Disabled Then   'a locked line stays as it is
                             objCbox.Checked = True
                             objCbox.Disabled = IIf(EditDisableFlag = True, False, True)
                         End If

@@ -68,7 +68,7 @@ Partial Public Class FrmCashReturn
                        (.Rows(i).Item("acvSubNo") & "") = Val(CType(DataGrid2.Items(j).FindControl("LBdgAcvSubNo"), System.Web.UI.WebControls.Label).Text) And _
                        (.Rows(i).Item("acpPayNo1") & "") = Val(CType(DataGrid2.Items(j).FindControl("LBdgAcpPayNo1"), System.Web.UI.WebControls.Label).Text) And _
                        (.Rows(i).Item("acvSubNo1") & "") = Val(CType(DataGrid2.Items(j).FindControl("LBdgAcvSubNo1"), System.Web.UI.WebControls.Label).Text) Then
-                        If Not CBdgSelect Is Nothing Then
+                        If Not CBdgSelect Is Nothing AndAlso Not CBdgSelect.Disabled Then   'a locked line stays as it is
                             CBdgSelect.Checked = True
                             ' In add or edit mode the box stays editable. Otherwise a scanned
                             ' match is locked as checked.

@@ -24,7 +24,7 @@ window.onload=function(){var f=document.getElementById('txt_infoStream'),k=f.val
 <asp:Label ID="Label1" runat="server" /><input type="hidden" id="savescrollpos" runat="server" />
 <asp:DataGrid ID="DataGrid2" runat="server" AutoGenerateColumns="False" AllowPaging="False">
 <Columns>
-<asp:TemplateColumn><ItemTemplate><input type="checkbox" id="CBdgSelect" runat="server" />
+<asp:TemplateColumn><ItemTemplate><input type="checkbox" id="CBdgSelect" runat="server" checked="checked" />
 <asp:Label ID="labacmYear" runat="server" Visible="False" Text='<%# Eval("acmYear") %>' />
 <asp:Label ID="labacmNo" runat="server" Visible="False" Text='<%# Eval("acmNo") %>' />
 <asp:Label ID="labacvNo" runat="server" Visible="False" Text='<%# Eval("acvNo") %>' />

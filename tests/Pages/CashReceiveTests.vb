@@ -98,7 +98,7 @@ Public Class CashReceiveTests
 
     <Fact> Public Sub AddsDrawWithTickedLinesAndChecksInput()
         Dim c = Open("DD", "0", {"DD1", "DD2"}, 9301, 9302, 9303)
-        Seed("DD", "DD2", Today)
+        Seed("DD", "DD1", Today)    ' the selected row is of another category than the new draw
         c.Get(Pg) : c.Post("BtnAdd")
         Dim no = CInt(c.Fields("TBCsmNo"))
         c.Post("BtnSave")
@@ -128,7 +128,11 @@ Public Class CashReceiveTests
         c.Get(Pg) : c.Post("BtnEdit")
         Assert.Contains("checked", Box(c, "D9402"))
         Tick(c, False, "D9402") : Tick(c, True, "D9403")
-        c.Fields("TBMemo") = "改"
+        Dim d = c.Fields("TBCsmDate")
+        c.Fields("TBMemo") = "改" : c.Fields("TBCsmDate") = "115/02/30"
+        c.Post("BtnSave")
+        Assert.Equal({"請示日期日期格式錯誤。"}, c.Messages())
+        c.Fields("TBCsmDate") = d    ' the lines stay as the user left them
         c.Post("BtnSave")
         Assert.Equal("9401,9403", DrawLines(no))
         Assert.Equal("2|40|改", String.Join("|", Rows("SELECT csmCnt, CAST(csmMoney AS int), csmMemo FROM cashMain WHERE csmYear=@y AND csmNo=@n", "@y", Y, "@n", no).Rows(0).ItemArray))
@@ -156,21 +160,25 @@ Public Class CashReceiveTests
     End Sub
 
     <Fact> Public Sub ScanPopupTicksLinesOfTheDraw()
-        Dim c = Open("DG", "0", {"DG1"}, 9601, 9602, 9603)
+        Dim c = Open("DG", "0", {"DG1"}, 9601, 9602, 9603, 9604, 9605)
+        ' 9602 has a plan and a use category (ticked); 9604 a plan only (locked by the popup); 9605's payment has a voucher group (locked by the page)
+        Sql("DELETE FROM actPlan WHERE plnPlanCode='DP6';INSERT INTO actPlan (plnPlanCode,plnPlanName) VALUES ('DP6','計畫D6');DELETE FROM actOutlay WHERE oulOutlayCode='DO6';INSERT INTO actOutlay (oulOutlayCode,oulOutlayName) VALUES ('DO6','用途D6');" &
+            "UPDATE actVoucher SET plnPlanCode='DP6', oulOutlayCode=CASE WHEN acmNo=9604 THEN NULL ELSE 'DO6' END WHERE acmYear=@y AND acmNo IN (9602,9604,9605);UPDATE actPay SET acpGroupNo='G6' WHERE acmYear=@y AND acmNo=9605", "@y", Y)
         c.Get(Pg) : c.Post("BtnAdd")
         Dim html = c.Html, url = c.Url, f As New Dictionary(Of String, String)(c.Fields)
         c.Get("FrmScanBarCode.aspx?crCode=DG1&csCode=DG1&csmKind=0&intDefYear=" & Y & "&Phase=0&Point=")
         Pick(c, "txt_acmWordNum", "D9601") : Pick(c, "txt_acmWordNum", "D0000")
         Assert.Equal({"找不到該筆資料!"}, c.Messages())
-        Pick(c, "txt_acmWordNum", "D9602")
+        Pick(c, "txt_acmWordNum", "D9604") : Pick(c, "txt_acmWordNum", "D9602")
         Assert.Equal({"2", "30"}, {c.Fields("TBCsmCnt"), c.Fields("TBCsmMoney")})
+        Pick(c, "txt_acmWordNum", "D9605")
         c.Post("btn_Input")
         Dim key = c.Fields("txt_infoStream")
         c.Html = html : c.Url = url : c.Fields = f
         Pick(c, "txt_acmWordNum", key)
         Assert.Equal({"2", "30"}, {c.Fields("TBCsmCnt"), c.Fields("TBCsmMoney")})
         Assert.Contains("checked", Box(c, "D9602"))
-        Assert.DoesNotContain("checked", Box(c, "D9603"))
+        Assert.DoesNotContain("checked", Box(c, "D9603") & Box(c, "D9604") & Box(c, "D9605"))
     End Sub
 
     <Fact> Public Sub ReloadDropsVanishedLinesAndRecounts()

@@ -161,10 +161,11 @@ Public Class CashReturnMakerTests
 
     <Fact> Public Sub TicksLinesByScan()
         Dim c As PageClient = Maker("I", 10701, 10702, 10703)
+        Sql("UPDATE actPay SET acpGroupNo='R4GX' WHERE acmYear=@y AND acmNo=10703", "@y", Y)    ' locked: in a batch already
         c.Post("BtnAdd")
         Dim h As String = c.Html, u As Uri = c.Url, f As New Dictionary(Of String, String)(c.Fields)
         c.Get("FrmScanBarCode.aspx?crCode=R4I&csCode=R4I&csmKind=0&intDefYear=" & Y & "&Phase=1&Point=")
-        For Each w As String In {"R4W10701", "R4W10702", "R4WX"}
+        For Each w As String In {"R4W10701", "R4W10702", "R4W10703", "R4WX"}
             c.Fields("txt_acmWordNum") = w : c.Post(, "txt_acmWordNum")
         Next
         Assert.Equal({"找不到該筆資料!"}, c.Messages())
