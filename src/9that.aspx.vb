@@ -160,7 +160,7 @@ Partial Public Class FrmCashReturn
                     CBAccPassFlag.Enabled = True : CBAccPassFlag.AutoPostBack = True
                     CBAccUnitPassFlag.Enabled = False : CBAccUnitPassFlag.AutoPostBack = False
                 Else
-                    If parRow("UnitPassFlag") = "1" AndAlso CBAccUnitPassFlag.Checked = False Then
+                    If parRow("UnitPassFlag") & "" = "1" AndAlso CBAccUnitPassFlag.Checked = False Then
                         CBAccPassFlag.Enabled = False : CBAccPassFlag.AutoPostBack = False
                         CBAccUnitPassFlag.Enabled = False : CBAccUnitPassFlag.Enabled = False
                     Else
@@ -260,7 +260,7 @@ Partial Public Class FrmCashReturn
             strCsCode = ""
             ' With no matching kind row, an empty code is passed.
             If datarows.Length > 0 Then strCsCode = datarows(0)("csCode") & ""
-            CtrlSet.DeleteCashOrderNoData(strCsCode, "1", strCsmKind, intDefYear, TBCsmBatchNo.ToolTip)
+            CtrlSet.DeleteCashOrderNoData(strCsCode, "1", strCsmKind, intDefYear, TBCsmBatchNo.ToolTip, myConn, myTrans)
 
             '20051009
             '撥還確認後就無法異動 只能重新產生,=== 當重新產生時, hfp_AcpGroupNo會變動要重新update Visa2Tbl

@@ -786,6 +786,7 @@ Partial Public Class FrmCashIn
             Dim strUpdateUser As String     '更新人員
 
             Try
+                UpdateAddData = "N"
                 intCinYear = intDefYear
                 intCinNo = TBCinNo.ToolTip
                 intCsmYear = TBCsmYear.Text

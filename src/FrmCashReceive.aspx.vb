@@ -809,14 +809,14 @@ Partial Public Class FrmCashReceive
         myCmd.Transaction = myTrans
 
         Try
-
+            UpdateAddData = "N"
             '新增主檔
             If DB.Cash.DAT.BaseCash.InsertCashMainData(intDefYear, TBCsmNo.ToolTip, TBCsmDate.Text, TBCsmDate.Text, TBMemo.Text, TBCsmCnt.Text, Val(Replace(TBCsmMoney.Text, ",", "")), , , , True, strLoginUserName, , , , myCmd, myTrans) = "Y" Then
 
                 CsCod = ""
                 CsCod = ddl_SortList.SelectedValue
                 CnOrd = DB.Cash.DAT.CtrlSet.GetMaxCnOrderNoData("0", strCsmKind, strDefUserName, intDefYear, CsCod, ddl_cashRoster.SelectedValue)
-                DB.Cash.DAT.CtrlSet.InsertCashOrderNoData(CsCod, "0", strCsmKind, TBCsmNo.ToolTip, intDefYear, CnOrd)
+                DB.Cash.DAT.CtrlSet.InsertCashOrderNoData(CsCod, "0", strCsmKind, TBCsmNo.ToolTip, intDefYear, CnOrd, , , mySqlConn, myTrans)
 
                 With objGrid2DT
                     For intLoop = 0 To .Rows.Count - 1
@@ -853,7 +853,7 @@ Partial Public Class FrmCashReceive
 #Region "Search"
     Protected Sub TBSearchSql_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles TBSearchSql.TextChanged
         If TBSearchSql.Text <> "" Then
-            MoveToCurrentData(TBSearchSql.Text, , TBFindSql.Value, , strCsCodeList)
+            MoveToCurrentData(Val(TBSearchSql.Text), , Nothing, , strCsCodeList)
         End If
         TBSearchSql.Text = "尋找領用編號"
     End Sub
@@ -1073,6 +1073,9 @@ Partial Public Class FrmCashReceive
             Else
                 objCbox.Disabled = False
             End If
+            For Each prev As DataGridItem In DataGrid2.Items   'a line of a voucher that an earlier line locked for its plan or use category is locked too
+                If CType(prev.FindControl("linkacmWordNum"), HyperLink).ToolTip = mVWordNum AndAlso CType(prev.FindControl("CBdgSelect"), HtmlControls.HtmlInputCheckBox).Attributes("title") = "未設定計畫或用途別名稱，無法支領" Then objCbox.Disabled = True
+            Next
             '同傳票傳票沒處理
             If mGroupNo <> "" Then
                 objCbox.Disabled = True
@@ -1138,8 +1141,8 @@ Partial Public Class FrmCashReceive
     Protected Sub txt_acmWordNum_TextChanged(ByVal sender As Object, ByVal e As EventArgs) Handles txt_acmWordNum.TextChanged
         FromScanFlag = True
         Dim objDT_Scan As DataTable
-        objDT_Scan = CType(Session(txt_acmWordNum.Text), DataTable)
-        SaveDataGrid2_ScanDT(objDT_Scan)
+        objDT_Scan = TryCast(Session(txt_acmWordNum.Text), DataTable)
+        If objDT_Scan IsNot Nothing Then SaveDataGrid2_ScanDT(objDT_Scan)
         SumDataGrid2Data()
     End Sub
 

@@ -426,19 +426,18 @@ Partial Public Class FrmCashReturn
     End Sub
 
     Private Sub BindGrid1Data(Optional ByVal parCsmNo As Integer = 0, Optional ByVal parCsmSDate As String = Nothing, Optional ByVal parCsmEDate As String = Nothing, Optional ByVal parCsmCnt As Integer = 0, Optional ByVal parCsmMemo As String = Nothing, Optional ByVal parSelectTxt As String = Nothing, Optional ByVal parWhereTxt As String = Nothing, Optional ByVal parOrderTxt As String = Nothing, Optional ByVal parCreateUser As String = Nothing, Optional ByVal parCsCode As String = Nothing)
-        parWhereTxt = XSSHtmlEncode(TBFindSql.Value, 0)
         If ddl_PassFlag.SelectedValue <> Nothing Then
             parWhereTxt += " AND ISNULL(csmPassFlag,'0') ='" + XSSHtmlEncode(ddl_PassFlag.SelectedValue, 0) + "' "
         End If
-        Dim dt As DataTable = LoadGrid1Data(parCsmNo, parCsmSDate, parCsmEDate, parCsmCnt, parCsmMemo, parSelectTxt, parWhereTxt, parOrderTxt, parCsmMonth:=XSSHtmlEncode(DDLSortMonth.SelectedValue, 0), parCreateUser:=parCreateUser, parCsCode:=IIf(XSSHtmlEncode(ddl_Sort.SelectedValue, 0) <> "", "'" + XSSHtmlEncode(ddl_Sort.SelectedValue, 0) + "'", parCsCode))
+        Dim dt As DataTable = LoadGrid1Data(parCsmNo, parCsmSDate, parCsmEDate, parCsmCnt, parCsmMemo, parSelectTxt, parWhereTxt, parOrderTxt, parCsmMonth:=XSSHtmlEncode(DDLSortMonth.SelectedValue, 0), parCreateUser:=parCreateUser, parCsCode:=IIf(XSSHtmlEncode(ddl_Sort.SelectedValue, 0) <> "", "'" + XSSHtmlEncode(ddl_Sort.SelectedValue, 0) + "'", parCsCode), parFind:=TBFindSql.Value)
 
         DataGrid1.DataSource = dt
         BindFlag = True
     End Sub
 
 
-    Private Function LoadGrid1Data(Optional ByVal parCsmNo As Integer = 0, Optional ByVal parCsmSDate As String = Nothing, Optional ByVal parCsmEDate As String = Nothing, Optional ByVal parCsmCnt As Integer = 0, Optional ByVal parCsmMemo As String = Nothing, Optional ByVal parSelectTxt As String = Nothing, Optional ByVal parWhereTxt As String = Nothing, Optional ByVal parOrderTxt As String = Nothing, Optional ByVal parCsmUnitNo As String = Nothing, Optional ByVal parCsmMonth As String = Nothing, Optional ByVal parCreateUser As String = Nothing, Optional ByVal parCsCode As String = Nothing) As DataTable
-        Dim dt As DataTable = ActCashDT.GetCashMain1DT(intDefYear, strCsmKind, parCsmNo, parCsmSDate, parCsmEDate, parCsmMemo, parSelectTxt, parWhereTxt, parOrderTxt, parCsmUnitNo, parCsmMonth, parCreateUser, parCsCode)
+    Private Function LoadGrid1Data(Optional ByVal parCsmNo As Integer = 0, Optional ByVal parCsmSDate As String = Nothing, Optional ByVal parCsmEDate As String = Nothing, Optional ByVal parCsmCnt As Integer = 0, Optional ByVal parCsmMemo As String = Nothing, Optional ByVal parSelectTxt As String = Nothing, Optional ByVal parWhereTxt As String = Nothing, Optional ByVal parOrderTxt As String = Nothing, Optional ByVal parCsmUnitNo As String = Nothing, Optional ByVal parCsmMonth As String = Nothing, Optional ByVal parCreateUser As String = Nothing, Optional ByVal parCsCode As String = Nothing, Optional ByVal parFind As String = Nothing) As DataTable
+        Dim dt As DataTable = ActCashDT.GetCashMain1DT(intDefYear, strCsmKind, parCsmNo, parCsmSDate, parCsmEDate, parCsmMemo, parSelectTxt, parWhereTxt, parOrderTxt, parCsmUnitNo, parCsmMonth, parCreateUser, parCsCode, parFind)
 
         Return dt
     End Function

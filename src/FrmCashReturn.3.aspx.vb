@@ -13,7 +13,7 @@ Partial Class FrmCashReturn
     '執行更新
     Private Function UpdateEditData_ByPassUser() As String
         ' Saves the reviewer's pass or reject decisions in one transaction. Returns "Y" after
-        ' commit and "N" after rollback. It returns Nothing when UpdateAcpGroupNo fails.
+        ' commit and "N" after rollback.
         Dim cnnConn As SqlConnection
         cnnConn = MsDbFun.NewConn(Nothing, Nothing) '資料庫開啟
         cnnConn.Open()
@@ -136,10 +136,8 @@ Partial Class FrmCashReturn
             Next
 
             If strCsmKind = "0" OrElse strCsmKind = "1" Then
-                ' Exit Function skips the commit. Closing the connection in Finally then discards
-                ' the open transaction.
                 If UpdateAcpGroupNo(cnnConn, Tran, Nothing) <> "Y" Then
-                    Exit Function
+                    Tran.Rollback() : Return "N"
                 End If
             End If
 
@@ -179,8 +177,7 @@ Partial Class FrmCashReturn
 
     '執行更新
     Private Function UpdateEditData() As String
-        ' Saves the batch without review decisions. Returns "Y" after commit, "N" after rollback,
-        ' or Nothing when UpdateAcpGroupNo fails.
+        ' Saves the batch without review decisions. Returns "Y" after commit, "N" after rollback.
         Dim cnnConn As SqlConnection
         cnnConn = MsDbFun.NewConn(Nothing, Nothing) '資料庫開啟
         cnnConn.Open()
@@ -255,7 +252,7 @@ Partial Class FrmCashReturn
 
             If strCsmKind = "0" OrElse strCsmKind = "1" Then
                 If UpdateAcpGroupNo(cnnConn, Tran, Nothing) <> "Y" Then
-                    Exit Function
+                    Tran.Rollback() : Return "N"
                 End If
             End If
 

@@ -56,7 +56,7 @@ Partial Public Class FrmCashReturn
                 Dim NewCnOrderNo As String = Right("0" & intDefYear, 3) & Right("000" & OrderNo, 3)
                 strSaveResult = DB.Cash.DAT.CtrlSet.InsertCashOrderNoData(strSortList, "1", strCsmKind, CInt(TBCsmBatchNo.ToolTip), intDefYear, OrderNo, NewCnOrderNo, Nothing, mycn, mytran)
                 If strSaveResult <> "Y" Then
-                    Exit Function
+                    mytran.Rollback() : Return "N"
                 End If
                 Dim inti As Integer
                 ' Clear before collecting, so UpdateAcpGroupNo only sees the keys of this
@@ -77,7 +77,7 @@ Partial Public Class FrmCashReturn
                     If strCsmKind = "0" OrElse strCsmKind = "1" Then
                         strSaveResult = UpdateAcpGroupNo(mycn, mytran, Nothing)
                         If strSaveResult <> "Y" Then
-                            Exit Function
+                            mytran.Rollback() : Return "N"
                         End If
                     End If
                 End With
@@ -90,6 +90,8 @@ Partial Public Class FrmCashReturn
                 ' all.
                 mytran.Commit()
                 Return "Y"
+            Else
+                mytran.Rollback() : Return "N"
             End If
         Catch ex As Exception
             ' Roll back everything done on this transaction, show the error and report "N".

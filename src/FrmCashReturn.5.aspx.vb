@@ -198,6 +198,9 @@ Partial Public Class FrmCashReturn
             Else
                 FKeyBox.Disabled = False
             End If
+            For Each prev As DataGridItem In DataGrid2.Items   'a line of a voucher that an earlier line locked for its plan or use category is locked too
+                If CType(prev.FindControl("linkacmWordNum"), HyperLink).ToolTip = strTooltip AndAlso CType(prev.FindControl("CBdgSelect"), HtmlInputCheckBox).Attributes("title") = "未設定計畫或用途別名稱，無法支領" Then FKeyBox.Disabled = True
+            Next
 
             If strAcpGroupNo <> "" Then
                 FKeyBox.Disabled = True

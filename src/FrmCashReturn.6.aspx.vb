@@ -291,11 +291,11 @@ Partial Public Class FrmCashReturn
         DataGrid2.DataSource = dt
         DataGrid2.DataBind()
         ' The filter is set after DataBind, so the grid shows every line while only OrderFlag
-        ' = '1' rows are copied below.
+        ' = '1' rows, or with rows already kept the last kept row's line, are copied below.
         dt.DefaultView.RowFilter = " OrderFlag='1' "
         If objGrid2DT.Rows.Count > 0 Then
             For i As Integer = 0 To objGrid2DT.Rows.Count - 1 Step 1
-                If dt.DefaultView.RowFilter = " acmYear=" & objGrid2DT.Rows(i)("acmYear") & _
+                dt.DefaultView.RowFilter = " acmYear=" & objGrid2DT.Rows(i)("acmYear") & _
                                                     " and acmNo=" & objGrid2DT.Rows(i)("acmNo") & _
                                                     " And acvNo=" & objGrid2DT.Rows(i)("acvNo") & _
                                                     " And acmNo1=" & objGrid2DT.Rows(i)("acmNo1") & _
@@ -306,7 +306,8 @@ Partial Public Class FrmCashReturn
                                                     " And acpPayNo=" & objGrid2DT.Rows(i)("acpPayNo") & _
                                                     " And acvSubNo=" & objGrid2DT.Rows(i)("acvSubNo") & _
                                                     " And acpPayNo1=" & objGrid2DT.Rows(i)("acpPayNo1") & _
-                                                    " And acvSubNo1=" & objGrid2DT.Rows(i)("acvSubNo1") Then
+                                                    " And acvSubNo1=" & objGrid2DT.Rows(i)("acvSubNo1")
+                If dt.DefaultView.Count > 0 Then
                     dt.DefaultView(0)("OrderFlag") = "1"
                 End If
             Next

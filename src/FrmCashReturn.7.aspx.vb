@@ -35,9 +35,9 @@ Partial Public Class FrmCashReturn
         FromScanFlag = True
         Dim tmpDT As DataTable
         ' The scanned rows are expected as a DataTable kept in Session under the text entered
-        ' here.
-        tmpDT = Session(txt_acmWordNum.Text)
-        SaveDataGrid2_ScanDT(tmpDT)  '将扫描的数据 更新到 datagrid2中
+        ' here; any other text ticks nothing.
+        tmpDT = TryCast(Session(txt_acmWordNum.Text), DataTable)
+        If tmpDT IsNot Nothing Then SaveDataGrid2_ScanDT(tmpDT) '将扫描的数据 更新到 datagrid2中
         ' The totals are recounted from every checked item, not only the items the scan just
         ' marked.
         SumDataGrid2Data()
@@ -192,9 +192,9 @@ Partial Public Class FrmCashReturn
         ' Grid data is saved first, so the difference check below sees the current edits.
         SaveGrid2Data() '重新读取前,先检查是否修改了数据
         Dim acmNo As Integer
-        ' With an empty grid acmNo becomes 0. Otherwise a row must be selected, and its third cell
-        ' must hold a number.
-        acmNo = If(DataGrid1.Items.Count = 0, Nothing, DataGrid1.Items(DataGrid1.SelectedIndex).Cells(2).Text)
+        ' With an empty grid or no row selected acmNo becomes 0. Otherwise the selected row's third
+        ' cell must hold a number.
+        acmNo = If(DataGrid1.Items.Count = 0 OrElse DataGrid1.SelectedIndex < 0, Nothing, DataGrid1.Items(DataGrid1.SelectedIndex).Cells(2).Text)
 
         If strModFlag = "2" Then
             ' With strModFlag "2" the comparison always runs as "edit", whatever the work status.

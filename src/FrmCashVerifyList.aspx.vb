@@ -354,14 +354,14 @@ Public Class FrmCashVerifyList : Inherits System.Web.UI.Page
                                                                 CStr(IIf(tmpCheckStatus.Checked = True, "1", "0")),
                                                                 strLoginUserName, tmPassDate,
                                                                 Nothing, Nothing, Nothing, Nothing, Nothing, Nothing,
-                                                                Nothing, Nothing, Nothing, "0")
+                                                                objConn, CMD, trans, "0")
                                         DB.Cash.DAT.BaseFun.UpdateVerifyAccPassFlag_Dtl1(
                                                                 tmpCsmSerial,
                                                                 tmpCsmNo,
                                                                 CStr(IIf(tmpCheckStatus.Checked = True, "1", "0")),
                                                                 CStr(IIf(tmpCheckStatus.Checked = True, "1", "0")),
                                                                 Nothing, Nothing, Nothing, Nothing,
-                                                                Nothing, Nothing, Nothing, "0")
+                                                                objConn, CMD, trans, "0")
                                     End If
                                     '會計審查
                                     DB.Cash.DAT.BaseFun.UpdateVerifyAccPassFlag(
@@ -371,7 +371,7 @@ Public Class FrmCashVerifyList : Inherits System.Web.UI.Page
                                                                 "0",
                                                                 strLoginUserName, tmPassDate,
                                                                 Nothing, Nothing, Nothing, Nothing, Nothing, Nothing,
-                                                                Nothing, Nothing, Nothing, "0")
+                                                                objConn, CMD, trans, "0")
 
 
                                     '會計審查印出筆數檔未通過
@@ -381,7 +381,7 @@ Public Class FrmCashVerifyList : Inherits System.Web.UI.Page
                                                                 CStr(IIf(tmpCheckStatus.Checked = True, "1", "0")),
                                                                 "0",
                                                                 Nothing, Nothing, "", Nothing,
-                                                                Nothing, Nothing, Nothing, "0")
+                                                                objConn, CMD, trans, "0")
                                 End If
                             ' Unit mode has no change check: every row on the current page is
                             ' written with its checkbox state, whether or not it was altered.
@@ -393,7 +393,7 @@ Public Class FrmCashVerifyList : Inherits System.Web.UI.Page
                                                                 CStr(IIf(tmpCheckStatus.Checked = True, "1", "0")),
                                                                 strLoginUserName, tmPassDate,
                                                                 Nothing, Nothing,
-                                                                Nothing, Nothing, Nothing, "0")
+                                                                objConn, CMD, trans, "0")
 
                                 '單位審查印出筆數檔未通過
                                 DB.Cash.DAT.BaseFun.UpdateVerifyAccUnitPassFlag_Dtl1(
@@ -402,7 +402,7 @@ Public Class FrmCashVerifyList : Inherits System.Web.UI.Page
                                                                 CStr(IIf(tmpCheckStatus.Checked = True, "1", "0")),
                                                                 Nothing,
                                                                 CStr(IIf(tmpCheckStatus.Checked = True, "1", "0")),
-                                                                Nothing, Nothing, Nothing, "0")
+                                                                objConn, CMD, trans, "0")
                         End Select
                     Else
                         'strReject<>0
@@ -421,14 +421,14 @@ Public Class FrmCashVerifyList : Inherits System.Web.UI.Page
                                                                 CStr(IIf(tmpCheckStatus.Checked = True, "1", "0")),
                                                                 strLoginUserName, tmPassDate,
                                                                 Nothing, Nothing, Nothing, Nothing, Nothing, Nothing,
-                                                                Nothing, Nothing, Nothing, strReject)
+                                                                objConn, CMD, trans, strReject)
                                         DB.Cash.DAT.BaseFun.UpdateVerifyAccPassFlag_Dtl1(
                                                                 tmpCsmSerial,
                                                                 tmpCsmNo,
                                                                 CStr(IIf(tmpCheckStatus.Checked = True, "1", "0")),
                                                                 CStr(IIf(tmpCheckStatus.Checked = True, "1", "0")),
                                                                 Nothing, Nothing, Nothing, Nothing,
-                                                                Nothing, Nothing, Nothing, strReject)
+                                                                objConn, CMD, trans, strReject)
                                     End If
                                     '會計審查
                                     DB.Cash.DAT.BaseFun.UpdateVerifyAccPassFlag(
@@ -438,7 +438,7 @@ Public Class FrmCashVerifyList : Inherits System.Web.UI.Page
                                                                 "0",
                                                                 strLoginUserName, tmPassDate,
                                                                 Nothing, Nothing, Nothing, Nothing, Nothing, Nothing,
-                                                                Nothing, Nothing, Nothing, strReject)
+                                                                objConn, CMD, trans, strReject)
 
                                     '會計審查印出筆數檔未通過
                                     DB.Cash.DAT.BaseFun.UpdateVerifyAccPassFlag_Dtl1(
@@ -447,7 +447,7 @@ Public Class FrmCashVerifyList : Inherits System.Web.UI.Page
                                                                 CStr(IIf(tmpCheckStatus.Checked = True, "1", "0")),
                                                                 "0",
                                                                 Nothing, tmpReject, Nothing, Nothing,
-                                                                Nothing, Nothing, Nothing, strReject)
+                                                                objConn, CMD, trans, strReject)
                                 End If
 
                             Case "5" '單位
@@ -458,7 +458,7 @@ Public Class FrmCashVerifyList : Inherits System.Web.UI.Page
                                                                 CStr(IIf(tmpCheckStatus.Checked = True, "1", "0")),
                                                                 strLoginUserName, tmPassDate,
                                                                 Nothing, Nothing,
-                                                                Nothing, Nothing, Nothing, strReject)
+                                                                objConn, CMD, trans, strReject)
 
                                 '單位審查印出筆數檔未通過
                                 DB.Cash.DAT.BaseFun.UpdateVerifyAccUnitPassFlag_Dtl1(
@@ -467,16 +467,19 @@ Public Class FrmCashVerifyList : Inherits System.Web.UI.Page
                                                                 CStr(IIf(tmpCheckStatus.Checked = True, "1", "0")),
                                                                 Nothing,
                                                                 CStr(IIf(tmpCheckStatus.Checked = True, "1", "0")),
-                                                                Nothing, Nothing, Nothing, strReject)
+                                                                objConn, CMD, trans, strReject)
                         End Select
                     End If
 
                 Next
 
-
+                trans.Commit()
                 WebMsgFun.Show("已儲存!")
             Catch ex As Exception
+                trans.Rollback()
                 WebMsgFun.Show("儲存失敗!" & ex.Message.ToString)
+            Finally
+                objConn.Close()
             End Try
         End With
 

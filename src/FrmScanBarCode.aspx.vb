@@ -401,7 +401,7 @@ Partial Class FrmScanBarCode
                         Dim tmpCBDgSelect As HtmlControls.HtmlInputCheckBox
                         Dim i As Integer
                         ' Only earlier rows exist while binding is in progress. A later row with
-                        ' the same voucher number is handled when it binds.
+                        ' the same voucher number is locked when it binds (below).
                         For i = 0 To e.Item.ItemIndex - 1
                             tmpAcmWordNum = CType(DataGrid2.Items(i).FindControl("lbtn_acmWordNum"), LinkButton).ToolTip
                             tmpCBDgSelect = CType(DataGrid2.Items(i).FindControl("CBdgSelect"), HtmlControls.HtmlInputCheckBox)
@@ -420,6 +420,13 @@ Partial Class FrmScanBarCode
                     cb.Checked = True
                 End If
             End If
+            ' A row of a voucher that an earlier row locked is locked and unticked with it.
+            For Each prev As DataGridItem In DataGrid2.Items
+                If CType(prev.FindControl("lbtn_acmWordNum"), LinkButton).ToolTip = strtmpWordNum AndAlso CType(prev.FindControl("CBdgSelect"), HtmlControls.HtmlInputCheckBox).Disabled Then
+                    cb.Disabled = True
+                    cb.Checked = False
+                End If
+            Next
 
             ' The client script checkAll receives the voucher number, so a click on one box acts
             ' on all boxes of that voucher.

@@ -5,15 +5,11 @@
 <meta charset="utf-8" />
 <title>撥還查詢</title>
 <script type="text/javascript">
-function fnVal(id) { return document.getElementById(id).value.replace(/^\s+|\s+$/g, '').replace(/'/g, "''"); }
-// builds the where-fragment (cashMain1 is C1 in the list query), puts it in the opener's TBFindSql
+function fnVal(id) { return encodeURIComponent(document.getElementById(id).value.replace(/^\s+|\s+$/g, '')); }
+// puts the search values in the opener's TBFindSql as a query string (b batch number, n voucher word number, m memo)
 // and posts the opener's BtnSearch back
 function fnOK() {
-  var w = '', b = fnVal('TBCsmBatchNo'), n = fnVal('TBAcmWordNum'), m = fnVal('TBMemo'), o = window.opener;
-  if (b) w += " AND C1.csmBatchNo LIKE '%" + b + "%'";
-  if (m) w += " AND C1.csmMemo LIKE '%" + m + "%'";
-  if (n) w += " AND EXISTS (SELECT 1 FROM cashDtl1 SD, actMain SM WHERE SD.csmYear=C1.csmYear AND SD.csmNo=C1.csmNo" +
-    " AND SM.acmYear=SD.acmYear AND SM.acmNo=SD.acmNo AND SM.acmWordNum LIKE '%" + n + "%')";
+  var w = 'b=' + fnVal('TBCsmBatchNo') + '&n=' + fnVal('TBAcmWordNum') + '&m=' + fnVal('TBMemo'), o = window.opener;
   if (o && !o.closed) {
     o.document.getElementById('TBFindSql').value = w;
     if (o.__doPostBack) o.__doPostBack('BtnSearch', ''); else o.document.forms[0].submit();

@@ -46,7 +46,7 @@ Partial Public Class FrmSearchMore
 
     Private Sub GV_RowCreated(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.GridViewRowEventArgs) Handles GV.RowCreated
 
-        If e.Row.RowType = System.Web.UI.WebControls.DataControlRowType.DataRow Then
+        If e.Row.RowType = System.Web.UI.WebControls.DataControlRowType.DataRow AndAlso e.Row.DataItem IsNot Nothing Then   'rows rebuilt from view state on a postback have no data
             e.Row.Attributes("onmouseout") = "this.runtimeStyle.backgroundColor=''"
             e.Row.Attributes("onmouseover") = "this.runtimeStyle.backgroundColor='#FFCC99'"
             If cnPhase = "0" Then

@@ -41,6 +41,14 @@ Namespace DB.Cash.DAT
             Return Cond(p, sql, "@m", CInt(Val(parMonth & "")))
         End Function
 
+        ''' <summary>Conditions on a return batch C1 from the search dialog's values, sent as a query string (b batch number, n voucher word number, m memo): each a part of the value, as a parameter.</summary>
+        Private Function FindCond(ByVal p As List(Of Object), ByVal parFind As String) As String
+            Dim f As Specialized.NameValueCollection = HttpUtility.ParseQueryString(parFind & "")
+            Dim part = Function(k As String) If(f(k) & "" = "", Nothing, "%" & f(k) & "%")
+            Return Cond(p, "C1.csmBatchNo LIKE @fb", "@fb", part("b")) & Cond(p, "C1.csmMemo LIKE @fm", "@fm", part("m")) &
+                Cond(p, "EXISTS (SELECT 1 FROM cashDtl1 SD, actMain SM WHERE SD.csmYear=C1.csmYear AND SD.csmNo=C1.csmNo AND SM.acmYear=SD.acmYear AND SM.acmNo=SD.acmNo AND SM.acmWordNum LIKE @fn)", "@fn", part("n"))
+        End Function
+
         ''' <summary>The given where-text, then ORDER BY the given order-text or the default.</summary>
         Private Function Tail(ByVal parWhereTxt As String, ByVal parOrderTxt As String, ByVal defOrder As String) As String
             Return " " & parWhereTxt & " ORDER BY " & If(parOrderTxt & "" <> "", parOrderTxt, defOrder)
@@ -68,12 +76,12 @@ Namespace DB.Cash.DAT
             Return ToolsFun.LibSql.GetDT(sql, p.ToArray())
         End Function
 
-        ''' <summary>Return batches (cashMain1 as C1) of a year and kind with pass flags, users and dates, UnitPassFlag, AccCheckFlag (someone reviewed), csName, crCode and MTH.</summary>
-        Public Function GetCashMain1DT(ByVal parYear As Integer, Optional ByVal parCsmKind As String = Nothing, Optional ByVal parCsmNo As Integer = 0, Optional ByVal parCsmSDate As String = Nothing, Optional ByVal parCsmEDate As String = Nothing, Optional ByVal parCsmMemo As String = Nothing, Optional ByVal parSelectTxt As String = Nothing, Optional ByVal parWhereTxt As String = Nothing, Optional ByVal parOrderTxt As String = Nothing, Optional ByVal parCsmUnitNo As String = Nothing, Optional ByVal parCsmMonth As String = Nothing, Optional ByVal parCreateUser As String = Nothing, Optional ByVal parCsCode As String = Nothing) As DataTable
+        ''' <summary>Return batches (cashMain1 as C1) of a year and kind with pass flags, users and dates, UnitPassFlag, AccCheckFlag (someone reviewed), csName, crCode and MTH; parFind: the search dialog's values (FindCond).</summary>
+        Public Function GetCashMain1DT(ByVal parYear As Integer, Optional ByVal parCsmKind As String = Nothing, Optional ByVal parCsmNo As Integer = 0, Optional ByVal parCsmSDate As String = Nothing, Optional ByVal parCsmEDate As String = Nothing, Optional ByVal parCsmMemo As String = Nothing, Optional ByVal parSelectTxt As String = Nothing, Optional ByVal parWhereTxt As String = Nothing, Optional ByVal parOrderTxt As String = Nothing, Optional ByVal parCsmUnitNo As String = Nothing, Optional ByVal parCsmMonth As String = Nothing, Optional ByVal parCreateUser As String = Nothing, Optional ByVal parCsCode As String = Nothing, Optional ByVal parFind As String = Nothing) As DataTable
             Dim p As New List(Of Object) From {"@y", parYear}
             Dim sql As String = "SELECT C1.*" & parSelectTxt & " FROM " & BatchSql() & " C1 WHERE C1.csmYear=@y" & Cond(p, "C1.csmKind=@k", "@k", parCsmKind) & Cond(p, "C1.csmNo=@no", "@no", parCsmNo) &
                 Cond(p, "C1.csmMemo LIKE @memo", "@memo", If(parCsmMemo & "" = "", Nothing, "%" & parCsmMemo & "%")) & MonthCond(p, parCsmMonth) & Cond(p, "C1.csmCreateUser=@u", "@u", parCreateUser) &
-                Cond(p, "C1.csmCreateUser IN (SELECT usrName FROM basUser WHERE dptCode=@unit)", "@unit", parCsmUnitNo) & InList("C1.csCode", parCsCode) & Tail(parWhereTxt, parOrderTxt, "C1.csmNo")
+                Cond(p, "C1.csmCreateUser IN (SELECT usrName FROM basUser WHERE dptCode=@unit)", "@unit", parCsmUnitNo) & InList("C1.csCode", parCsCode) & FindCond(p, parFind) & Tail(parWhereTxt, parOrderTxt, "C1.csmNo")
             Return ToolsFun.LibSql.GetDT(sql, p.ToArray())
         End Function
 

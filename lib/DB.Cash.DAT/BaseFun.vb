@@ -22,25 +22,25 @@ Namespace DB.Cash.DAT
             LibSql.Exec("UPDATE cashMain1 SET csmUnitPassFlag=@f,csmUnitPassDate=@d,csmUnitPassTime=@t,csmUnitPassUser=@u" & KeyW, parSqlCm, parSqlCn, parSqlTrans, "@y", parYear, "@n", parCsmNo, "@f", parFlag, "@d", ToDbDate(parDate), "@t", Now, "@u", parUser)
         End Sub
 
-        ''' <summary>Accounting approval from the review list (own connection); parUnitFlag "1" passes the unit too, "0" leaves it.</summary>
-        Public Shared Sub UpdateVerifyAccPassFlag(parYear As Integer, parCsmNo As Integer, parFlag As String, parUnitFlag As String, parUser As String, parDate As Object, Optional p7 As Object = Nothing, Optional p8 As Object = Nothing, Optional p9 As Object = Nothing, Optional p10 As Object = Nothing, Optional p11 As Object = Nothing, Optional p12 As Object = Nothing, Optional p13 As Object = Nothing, Optional p14 As Object = Nothing, Optional p15 As Object = Nothing, Optional parReject As String = "0")
-            UpdateAccPassFlag(parYear, parCsmNo, parFlag, parDate, parUser, Nothing, Nothing, Nothing, Nothing, parUnitFlag, Nothing)
+        ''' <summary>Accounting approval from the review list (on the given connection and transaction, else its own); parUnitFlag "1" passes the unit too, "0" leaves it.</summary>
+        Public Shared Sub UpdateVerifyAccPassFlag(parYear As Integer, parCsmNo As Integer, parFlag As String, parUnitFlag As String, parUser As String, parDate As Object, Optional p7 As Object = Nothing, Optional p8 As Object = Nothing, Optional p9 As Object = Nothing, Optional p10 As Object = Nothing, Optional p11 As Object = Nothing, Optional p12 As Object = Nothing, Optional parSqlCn As SqlConnection = Nothing, Optional parSqlCm As SqlCommand = Nothing, Optional parSqlTrans As SqlTransaction = Nothing, Optional parReject As String = "0")
+            UpdateAccPassFlag(parYear, parCsmNo, parFlag, parDate, parUser, Nothing, parSqlCn, parSqlCm, parSqlTrans, parUnitFlag, Nothing)
         End Sub
 
-        ''' <summary>Sets the accounting pass and return flags of every line of a batch (own connection); parUnitFlag "1" passes the unit too; a given reason (slot 6, else 7) is stored.</summary>
-        Public Shared Sub UpdateVerifyAccPassFlag_Dtl1(parYear As Integer, parCsmNo As Integer, parFlag As String, parUnitFlag As String, Optional p5 As Object = Nothing, Optional parReason As String = Nothing, Optional parReason2 As String = Nothing, Optional p8 As Object = Nothing, Optional p9 As Object = Nothing, Optional p10 As Object = Nothing, Optional p11 As Object = Nothing, Optional parReject As String = "0")
+        ''' <summary>Sets the accounting pass and return flags of every line of a batch (on the given connection and transaction, else its own); parUnitFlag "1" passes the unit too; a given reason (slot 6, else 7) is stored.</summary>
+        Public Shared Sub UpdateVerifyAccPassFlag_Dtl1(parYear As Integer, parCsmNo As Integer, parFlag As String, parUnitFlag As String, Optional p5 As Object = Nothing, Optional parReason As String = Nothing, Optional parReason2 As String = Nothing, Optional p8 As Object = Nothing, Optional parSqlCn As SqlConnection = Nothing, Optional parSqlCm As SqlCommand = Nothing, Optional parSqlTrans As SqlTransaction = Nothing, Optional parReject As String = "0")
             Dim r As String = If(parReason, parReason2)
-            LibSql.Exec("UPDATE cashDtl1 SET csmPassFlag=@f,csmReturnFlag=@f" & If(parUnitFlag = "1", ",csmUnitPassFlag='1'", "") & If(r Is Nothing, "", ",csmRejectCause=@r") & KeyW, Nothing, Nothing, Nothing, "@y", parYear, "@n", parCsmNo, "@f", parFlag, "@r", r)
+            LibSql.Exec("UPDATE cashDtl1 SET csmPassFlag=@f,csmReturnFlag=@f" & If(parUnitFlag = "1", ",csmUnitPassFlag='1'", "") & If(r Is Nothing, "", ",csmRejectCause=@r") & KeyW, parSqlCm, parSqlCn, parSqlTrans, "@y", parYear, "@n", parCsmNo, "@f", parFlag, "@r", r)
         End Sub
 
-        ''' <summary>Unit approval from the review list (own connection).</summary>
-        Public Shared Sub UpdateVerifyAccUnitPassFlag(parYear As Integer, parCsmNo As Integer, parFlag As String, parUser As String, parDate As Object, Optional p6 As Object = Nothing, Optional p7 As Object = Nothing, Optional p8 As Object = Nothing, Optional p9 As Object = Nothing, Optional p10 As Object = Nothing, Optional parReject As String = "0")
-            UpdateAccUnitPassFlag(parYear, parCsmNo, parFlag, parDate, parUser, Nothing, Nothing, Nothing, Nothing)
+        ''' <summary>Unit approval from the review list (on the given connection and transaction, else its own).</summary>
+        Public Shared Sub UpdateVerifyAccUnitPassFlag(parYear As Integer, parCsmNo As Integer, parFlag As String, parUser As String, parDate As Object, Optional p6 As Object = Nothing, Optional p7 As Object = Nothing, Optional parSqlCn As SqlConnection = Nothing, Optional parSqlCm As SqlCommand = Nothing, Optional parSqlTrans As SqlTransaction = Nothing, Optional parReject As String = "0")
+            UpdateAccUnitPassFlag(parYear, parCsmNo, parFlag, parDate, parUser, Nothing, parSqlCn, parSqlCm, parSqlTrans)
         End Sub
 
-        ''' <summary>Sets the unit pass flag of every line of a batch (own connection).</summary>
-        Public Shared Sub UpdateVerifyAccUnitPassFlag_Dtl1(parYear As Integer, parCsmNo As Integer, parFlag As String, Optional p4 As Object = Nothing, Optional p5 As Object = Nothing, Optional p6 As Object = Nothing, Optional p7 As Object = Nothing, Optional p8 As Object = Nothing, Optional parReject As String = "0")
-            LibSql.Exec("UPDATE cashDtl1 SET csmUnitPassFlag=@f" & KeyW, Nothing, Nothing, Nothing, "@y", parYear, "@n", parCsmNo, "@f", parFlag)
+        ''' <summary>Sets the unit pass flag of every line of a batch (on the given connection and transaction, else its own).</summary>
+        Public Shared Sub UpdateVerifyAccUnitPassFlag_Dtl1(parYear As Integer, parCsmNo As Integer, parFlag As String, Optional p4 As Object = Nothing, Optional p5 As Object = Nothing, Optional parSqlCn As SqlConnection = Nothing, Optional parSqlCm As SqlCommand = Nothing, Optional parSqlTrans As SqlTransaction = Nothing, Optional parReject As String = "0")
+            LibSql.Exec("UPDATE cashDtl1 SET csmUnitPassFlag=@f" & KeyW, parSqlCm, parSqlCn, parSqlTrans, "@y", parYear, "@n", parCsmNo, "@f", parFlag)
         End Sub
 
     End Class

@@ -90,8 +90,8 @@ Public Class CashReturnMakerTests
         Batch("D", "R4D1", "R4D", M)
         Batch("D", "R4D2", "R4D", M, , 10201)
         Assert.Contains("TBAcmWordNum", New PageClient("R4D").Get("FrmSearchCash1.aspx"))
-        ' the where-text FrmSearchCash1's script builds for voucher R4W10201
-        c.Fields("TBFindSql") = " AND EXISTS (SELECT 1 FROM cashDtl1 SD, actMain SM WHERE SD.csmYear=C1.csmYear AND SD.csmNo=C1.csmNo AND SM.acmYear=SD.acmYear AND SM.acmNo=SD.acmNo AND SM.acmWordNum LIKE '%R4W10201%')"
+        ' the values FrmSearchCash1's script sends for voucher R4W10201
+        c.Fields("TBFindSql") = "b=&n=R4W10201&m="
         c.Post("BtnSearch")
         Assert.Equal("R4D2", Listed(c))
         Assert.Equal("R4D2", c.Fields("TBCsmBatchNo"))
