@@ -853,7 +853,7 @@ Partial Public Class FrmCashReceive
 #Region "Search"
     Protected Sub TBSearchSql_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles TBSearchSql.TextChanged
         If TBSearchSql.Text <> "" Then
-            MoveToCurrentData(Val(TBSearchSql.Text), , Nothing, , strCsCodeList)
+            MoveToCurrentData(If(IsNumeric(TBSearchSql.Text), TBSearchSql.Text, 0), , Nothing, , strCsCodeList)
         End If
         TBSearchSql.Text = "尋找領用編號"
     End Sub

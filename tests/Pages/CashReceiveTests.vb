@@ -91,6 +91,8 @@ Public Class CashReceiveTests
         Pick(c, "TBSearchSql", no.ToString())
         Assert.Equal({no.ToString(), other.ToString()}, {c.Fields("TBCsmNo"), c.Fields("DDLSortMonth")})
         Assert.Contains("alt=""D9201""", c.Html)
+        Pick(c, "TBSearchSql", "D9201")
+        Assert.Equal({"找不到該筆資料。"}, c.Messages())
         Pick(c, "TBSearchSql", "999999")
         Assert.Empty(c.Messages())
         Assert.Equal(no.ToString(), c.Fields("TBCsmNo"))
@@ -161,9 +163,10 @@ Public Class CashReceiveTests
 
     <Fact> Public Sub ScanPopupTicksLinesOfTheDraw()
         Dim c = Open("DG", "0", {"DG1"}, 9601, 9602, 9603, 9604, 9605)
-        ' 9602 has a plan and a use category (ticked); 9604 a plan only (locked by the popup); 9605's payment has a voucher group (locked by the page)
+        ' 9602 has a plan and a use category (ticked); 9604 a plan only (locked by the popup, its second line with it); 9605's payment has a voucher group (locked by the page)
+        Sql("INSERT INTO actVoucher (acmYear,acmNo,acvNo,acvMoney) VALUES (@y,9604,2,5);INSERT INTO actPayVisa (acmYear,acmNo,acvNo,acpPayYear,acpPayNo,acvPassMoney) VALUES (@y,9604,2,@y,9604,5)", "@y", Y)
         Sql("DELETE FROM actPlan WHERE plnPlanCode='DP6';INSERT INTO actPlan (plnPlanCode,plnPlanName) VALUES ('DP6','計畫D6');DELETE FROM actOutlay WHERE oulOutlayCode='DO6';INSERT INTO actOutlay (oulOutlayCode,oulOutlayName) VALUES ('DO6','用途D6');" &
-            "UPDATE actVoucher SET plnPlanCode='DP6', oulOutlayCode=CASE WHEN acmNo=9604 THEN NULL ELSE 'DO6' END WHERE acmYear=@y AND acmNo IN (9602,9604,9605);UPDATE actPay SET acpGroupNo='G6' WHERE acmYear=@y AND acmNo=9605", "@y", Y)
+            "UPDATE actVoucher SET plnPlanCode='DP6', oulOutlayCode=CASE WHEN acmNo=9604 AND acvNo=1 THEN NULL ELSE 'DO6' END WHERE acmYear=@y AND acmNo IN (9602,9604,9605);UPDATE actPay SET acpGroupNo='G6' WHERE acmYear=@y AND acmNo=9605", "@y", Y)
         c.Get(Pg) : c.Post("BtnAdd")
         Dim html = c.Html, url = c.Url, f As New Dictionary(Of String, String)(c.Fields)
         c.Get("FrmScanBarCode.aspx?crCode=DG1&csCode=DG1&csmKind=0&intDefYear=" & Y & "&Phase=0&Point=")
@@ -175,6 +178,8 @@ Public Class CashReceiveTests
         c.Post("btn_Input")
         Dim key = c.Fields("txt_infoStream")
         c.Html = html : c.Url = url : c.Fields = f
+        Pick(c, "txt_acmWordNum", "D9603")
+        Assert.Equal({"0", "0"}, {c.Fields("TBCsmCnt"), c.Fields("TBCsmMoney")})
         Pick(c, "txt_acmWordNum", key)
         Assert.Equal({"2", "30"}, {c.Fields("TBCsmCnt"), c.Fields("TBCsmMoney")})
         Assert.Contains("checked", Box(c, "D9602"))
@@ -205,10 +210,12 @@ Public Class CashReceiveTests
         Dim c = Open("DJ", "0", {"DJ1"}, 9901, 9902, 9903)
         Sql("DELETE FROM actPlan WHERE plnPlanCode='DP9';INSERT INTO actPlan (plnPlanCode,plnPlanName) VALUES ('DP9','計畫D9');DELETE FROM actNonOutlay WHERE plnPlanCode='DP9';" &
             "INSERT INTO actNonOutlay (nolYear,plnPlanCode,nolUnitNo,nolCode) VALUES (@y,'DP9','DJ','X');UPDATE actVoucher SET plnPlanCode='DP9' WHERE acmYear=@y AND acmNo IN (9902,9903);" &
-            "UPDATE actPay SET acpGroupNo='G1' WHERE acmYear=@y AND acmNo=9901;UPDATE actPay SET acpBgtUnitNo='DJ' WHERE acmYear=@y AND acmNo=9903", "@y", Y)
+            "UPDATE actPay SET acpGroupNo='G1' WHERE acmYear=@y AND acmNo=9901;UPDATE actPay SET acpBgtUnitNo='DJ' WHERE acmYear=@y AND acmNo=9903;" &
+            "DELETE FROM actOutlay WHERE oulOutlayCode='DO9';INSERT INTO actOutlay (oulOutlayCode,oulOutlayName) VALUES ('DO9','用途D9');INSERT INTO actVoucher (acmYear,acmNo,acvNo,plnPlanCode,oulOutlayCode) VALUES (@y,9902,2,'DP9','DO9');INSERT INTO actPayVisa (acmYear,acmNo,acvNo,acpPayYear,acpPayNo) VALUES (@y,9902,2,@y,9902)", "@y", Y)
         c.Get(Pg) : c.Post("BtnAdd")
         Assert.Contains("disabled=""disabled"" title=""已開傳票:G1。無法異動!""", Box(c, "D9901"))
         Assert.Contains("disabled=""disabled"" title=""未設定計畫或用途別名稱，無法支領""", Box(c, "D9902"))
+        Assert.Contains("disabled", Regex.Matches(c.Html, "<input name=""[^""]+CBdgSelect""[^>]*alt=""D9902""[^>]*>")(1).Value)    ' its second line, which has both names
         Assert.DoesNotContain("disabled", Box(c, "D9903"))
     End Sub
 End Class

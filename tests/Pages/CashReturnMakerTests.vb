@@ -172,6 +172,8 @@ Public Class CashReturnMakerTests
         c.Post("btn_Input")
         Dim key As String = c.Fields("txt_infoStream")
         c.Html = h : c.Url = u : c.Fields = f
+        c.Fields("txt_acmWordNum") = "R4W10701" : c.Post(, "txt_acmWordNum")
+        Assert.Equal("0|0", c.Fields("TBCsmCnt") & "|" & c.Fields("TBCsmMoney"))
         c.Fields("txt_acmWordNum") = key : c.Post(, "txt_acmWordNum")
         Assert.Equal("2|1403", c.Fields("TBCsmCnt") & "|" & c.Fields("TBCsmMoney"))
         Assert.True(c.Fields.ContainsKey(Box(c, 10702)) And Not c.Fields.ContainsKey(Box(c, 10703)))
@@ -215,9 +217,11 @@ Public Class CashReturnMakerTests
     End Sub
     <Fact> Public Sub LocksLinesThatCannotBeReturned()
         Dim c As PageClient = Maker("L", 10901, 10902)
-        Sql("DELETE FROM actPlan WHERE plnPlanCode='R4P';INSERT INTO actPlan (plnPlanCode,plnPlanName) VALUES ('R4P','計畫R4');UPDATE actVoucher SET plnPlanCode='R4P' WHERE acmYear=@y AND acmNo=10902", "@y", Y)
+        Sql("DELETE FROM actPlan WHERE plnPlanCode='R4P';INSERT INTO actPlan (plnPlanCode,plnPlanName) VALUES ('R4P','計畫R4');UPDATE actVoucher SET plnPlanCode='R4P' WHERE acmYear=@y AND acmNo=10902;" &
+            "DELETE FROM actOutlay WHERE oulOutlayCode='R4O';INSERT INTO actOutlay (oulOutlayCode,oulOutlayName) VALUES ('R4O','用途R4');INSERT INTO actVoucher (acmYear,acmNo,acvNo,plnPlanCode,oulOutlayCode) VALUES (@y,10902,2,'R4P','R4O');INSERT INTO actPayVisa (acmYear,acmNo,acvNo,acpPayYear,acpPayNo) VALUES (@y,10902,2,@y,10902)", "@y", Y)
         c.Post("BtnAdd")
         Assert.DoesNotContain("disabled", Regex.Match(c.Html, "<input[^>]*alt=""R4W10901""[^>]*>").Value)
         Assert.Contains("disabled=""disabled"" title=""未設定計畫或用途別名稱，無法支領""", Regex.Match(c.Html, "<input[^>]*alt=""R4W10902""[^>]*>").Value)
+        Assert.Contains("disabled", Regex.Matches(c.Html, "<input name=""[^""]+CBdgSelect""[^>]*alt=""R4W10902""[^>]*>")(1).Value)    ' its second line, which has both names
     End Sub
 End Class
