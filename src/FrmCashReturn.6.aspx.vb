@@ -291,7 +291,7 @@ Partial Public Class FrmCashReturn
         DataGrid2.DataSource = dt
         DataGrid2.DataBind()
         ' The filter is set after DataBind, so the grid shows every line while only OrderFlag
-        ' = '1' rows, or with rows already kept the last kept row's line, are copied below.
+        ' = '1' rows are copied below (with rows already kept, only the last kept row's line).
         dt.DefaultView.RowFilter = " OrderFlag='1' "
         If objGrid2DT.Rows.Count > 0 Then
             For i As Integer = 0 To objGrid2DT.Rows.Count - 1 Step 1
