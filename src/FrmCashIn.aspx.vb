@@ -173,7 +173,7 @@ Partial Public Class FrmCashIn
     End Function
 
     '網頁輸出前用以下函式繫結 DataGrid1 
-    Private Sub FrmTravelApply_PreRender(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.PreRender
+    Private Sub FrmCashIn_PreRender(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.PreRender
         If BindFlag Then
             DataGrid1.DataBind()
             BindFlag = False

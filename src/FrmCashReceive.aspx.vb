@@ -49,7 +49,7 @@ Partial Public Class FrmCashReceive
 
     Public strShowCashPath As String   '撥還次數超過二，查詢詳細資料的頁面
 
-    Private Sub FrmTravelApply_InitComplete(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.InitComplete
+    Private Sub FrmCashReceive_InitComplete(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.InitComplete
 
         objGrid2DT.Columns.Add("acmYear")
         objGrid2DT.Columns.Add("acmNo")
@@ -266,7 +266,7 @@ Partial Public Class FrmCashReceive
         Return strReturn
     End Function
 
-    Private Sub FrmTravelApply_PreRender(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.PreRender
+    Private Sub FrmCashReceive_PreRender(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.PreRender
         'Grid 1的額外處理
 
         If BindFlag = True Then

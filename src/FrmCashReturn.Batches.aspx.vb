@@ -90,7 +90,7 @@ Partial Public Class FrmCashReturn
         Return strSelDepList
     End Function
 
-    Private Sub FrmTravelApply_PreRender(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.PreRender
+    Private Sub FrmCashReturn_PreRender(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.PreRender
         If BindFlag = True Then
             DataGrid1.DataBind()
             BindFlag = False

@@ -20,7 +20,7 @@ Partial Public Class FrmCashReturn
         DataGrid1.SelectedIndex = -1
     End Sub
 
-    Private Sub ddl_cashSort_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles ddl_cashRoster.SelectedIndexChanged
+    Private Sub ddl_cashRoster_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles ddl_cashRoster.SelectedIndexChanged
         Me.LoadGrid2Data(intDefYear, 0, 2, Me.strModFlag, ddl_cashRoster.SelectedValue, False)
         ' Count and amount restart at zero for the newly chosen roster.
         TBCsmCnt.Text = "0"
@@ -111,7 +111,7 @@ Partial Public Class FrmCashReturn
     End Sub
 #End Region
 
-#Region "Update AcgGroupNo"
+#Region "Update AcpGroupNo"
     ''' <summary>
     ''' Items are keyed by year, number, pay year and pay number. The first group number stored for
     ''' a key is kept, and later calls with the same key are ignored.

@@ -22,7 +22,7 @@ Partial Public Class FrmCashReturn
     ''' Runs on InitComplete, before Page_Load, so both tables have their columns before anything
     ''' fills them. Columns added by name alone are String; only FK_DetailNo is Int32.
     ''' </summary>
-    Private Sub FrmTravelApply_InitComplete(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.InitComplete
+    Private Sub FrmCashReturn_InitComplete(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.InitComplete
         '建立primary key
         objGrid2DT.Columns.Add("acmYear")
         objGrid2DT.Columns.Add("acmNo")
