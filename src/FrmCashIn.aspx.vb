@@ -23,7 +23,7 @@ Partial Public Class FrmCashIn
     Dim intDefMonth As Integer                      '登入者選定的預設月份
     Dim strModFlag As String
     Dim BindFlag As Boolean = False
-    Dim strAddNo As Integer
+    Dim intAddNo As Integer
     Dim strDefUserNo As String
     Dim strDefUserName As String
     Dim strDefDepNo As String
@@ -193,14 +193,14 @@ Partial Public Class FrmCashIn
             If Me.ViewState("strWorkStatus") <> "add" AndAlso _
                     Me.ViewState("strWorkStatus") <> "edit" Then
 
-                If strAddNo <> 0 Then
-                    MoveToCurrentData(0, Nothing, strAddNo)
-                    strAddNo = 0
+                If intAddNo <> 0 Then
+                    MoveToCurrentData(0, Nothing, intAddNo)
+                    intAddNo = 0
                 End If
 
                 If DataGrid1.Items.Count > 0 Then
                     CheckGrid1IndexValide()
-                    If strAddNo <> 0 Then
+                    If intAddNo <> 0 Then
 
                     Else
                         GetCurrentData(Val(DataGrid1.Items(DataGrid1.SelectedIndex).Cells(2).Text),
@@ -432,7 +432,7 @@ Partial Public Class FrmCashIn
                 If UpdateEditData() = "N" Then Exit Sub
             ElseIf Me.ViewState("strWorkStatus") = "add" Then '新增模式下存檔
                 If UpdateAddData() = "N" Then Exit Sub
-                strAddNo = TBCsmNo.Text                         '傳回新增資料的撥還編號
+                intAddNo = TBCsmNo.Text                         '傳回新增資料的撥還編號
                 ClearGrid1Index()                               '清除Grid1的索引
             End If
             Me.ViewState("strWorkStatus") = "save"

@@ -15,7 +15,7 @@ Partial Public Class FrmCashReceive
     '資料繫結註記
     Dim BindFlag As Boolean = False      '資料繫結註記
     Dim strModFlag As String         '程式執行模式
-    Dim strAddNo As Integer          '資料新增註記
+    Dim intAddNo As Integer          '資料新增註記
     Dim strUnitFilter As String      '可視單位篩選
     Dim objCashKindDT As DataTable      '現金種類
 
@@ -288,9 +288,9 @@ Partial Public Class FrmCashReceive
         ElseIf ViewState("strWorkStatus") <> "add" AndAlso ViewState("strWorkStatus") <> "edit" Then ' 儲存
             If DataGrid1.Items.Count > 0 Then
                 CheckGrid1IndexValide()
-                If strAddNo <> Nothing Then
-                    MoveToCurrentData(strAddNo, parCsCode:=strCsCodeList)
-                    strAddNo = Nothing
+                If intAddNo <> Nothing Then
+                    MoveToCurrentData(intAddNo, parCsCode:=strCsCodeList)
+                    intAddNo = Nothing
                 Else
                     GetCurrentData(CType(CType(DataGrid1.Items(DataGrid1.SelectedIndex).FindControl("LBCsmNo"), Label).ToolTip, Integer), parCsCode:="'" & CType(DataGrid1.Items(DataGrid1.SelectedIndex).FindControl("LBSort"), Label).ToolTip.Split(",")(0) & "'")
                 End If
@@ -452,7 +452,7 @@ Partial Public Class FrmCashReceive
                 If UpdateEditData() = "N" Then Exit Sub
             ElseIf ViewState("strWorkStatus") = "add" Then '新增
                 If UpdateAddData() = "N" Then Exit Sub
-                strAddNo = TBCsmNo.ToolTip
+                intAddNo = TBCsmNo.ToolTip
                 ClearGrid1Index()
             End If
 
@@ -610,8 +610,8 @@ Partial Public Class FrmCashReceive
         objgrid1dt = LoadGrid1Data(parCsmNo, parCsmDate, Nothing, Nothing, Nothing, parWhereTxt, parOrderTxt, , Nothing, Nothing, parCsCode, strCsmKind)
         '依月份取資料
         If objgrid1dt.Rows.Count > 0 Then
-            Dim intMod As Integer = Val(objgrid1dt.Rows(0)("MTH") & "")
-            If intMod > 0 Then DDLSortMonth.SelectedValue = intMod
+            Dim intMonth As Integer = Val(objgrid1dt.Rows(0)("MTH") & "")
+            If intMonth > 0 Then DDLSortMonth.SelectedValue = intMonth
             objgrid1dt = LoadGrid1Data(Nothing, parCsmDate, Nothing, Nothing, Nothing, parWhereTxt, parOrderTxt, InformationSecurityDefense.Defense_XSS.XSSHtmlEncode(DDLSortMonth.SelectedValue), , , parCsCode, strCsmKind)
         End If
         With objgrid1dt
@@ -790,8 +790,8 @@ Partial Public Class FrmCashReceive
 
     '新增資料
     Private Function UpdateAddData()
-        Dim CsCod As String
-        Dim CnOrd As Integer
+        Dim strCsCode As String
+        Dim intCnOrderNo As Integer
         Dim mySqlConn As SqlClient.SqlConnection
         Dim myCmd As SqlClient.SqlCommand
         Dim myTrans As SqlClient.SqlTransaction
@@ -813,10 +813,10 @@ Partial Public Class FrmCashReceive
             '新增主檔
             If DB.Cash.DAT.BaseCash.InsertCashMainData(intDefYear, TBCsmNo.ToolTip, TBCsmDate.Text, TBCsmDate.Text, TBMemo.Text, TBCsmCnt.Text, Val(Replace(TBCsmMoney.Text, ",", "")), , , , True, strLoginUserName, , , , myCmd, myTrans) = "Y" Then
 
-                CsCod = ""
-                CsCod = ddl_SortList.SelectedValue
-                CnOrd = DB.Cash.DAT.CtrlSet.GetMaxCnOrderNoData("0", strCsmKind, strDefUserName, intDefYear, CsCod, ddl_cashRoster.SelectedValue)
-                DB.Cash.DAT.CtrlSet.InsertCashOrderNoData(CsCod, "0", strCsmKind, TBCsmNo.ToolTip, intDefYear, CnOrd, , , mySqlConn, myTrans)
+                strCsCode = ""
+                strCsCode = ddl_SortList.SelectedValue
+                intCnOrderNo = DB.Cash.DAT.CtrlSet.GetMaxCnOrderNoData("0", strCsmKind, strDefUserName, intDefYear, strCsCode, ddl_cashRoster.SelectedValue)
+                DB.Cash.DAT.CtrlSet.InsertCashOrderNoData(strCsCode, "0", strCsmKind, TBCsmNo.ToolTip, intDefYear, intCnOrderNo, , , mySqlConn, myTrans)
 
                 With objGrid2DT
                     For intLoop = 0 To .Rows.Count - 1
@@ -923,12 +923,12 @@ Partial Public Class FrmCashReceive
     Private Sub BindGrid2Data()
         Dim intLoopA, intLoopC As Integer
         Dim objCbox As HtmlControls.HtmlInputCheckBox
-        Dim EditDisableFlag As Boolean
+        Dim blnEditMode As Boolean
         If ViewState("strWorkStatus") = "add" OrElse ViewState("strWorkStatus") = "edit" Then
-            EditDisableFlag = True
-            DisableGrid2Checkbox(EditDisableFlag)
+            blnEditMode = True
+            DisableGrid2Checkbox(blnEditMode)
         Else
-            EditDisableFlag = False
+            blnEditMode = False
             DisableGrid2Checkbox()
         End If
         '當Dagrid2 有轉帳庫存的資料時
@@ -952,7 +952,7 @@ Partial Public Class FrmCashReceive
                             objCbox = .Items(intLoopA).FindControl("CBdgSelect")
                             If objCbox IsNot Nothing Then
                                 objCbox.Checked = True
-                                objCbox.Disabled = IIf(EditDisableFlag = True, False, True)
+                                objCbox.Disabled = IIf(blnEditMode = True, False, True)
                             End If
                             Dim strIsReturn As String = CType(.Items(intLoopA).FindControl("LBIsReturn"), Label).Text
                             '檢查動支的所有傳票是否均已撥還註銷
@@ -1093,12 +1093,12 @@ Partial Public Class FrmCashReceive
         End If
     End Sub
 
-    Private Sub DisableGrid2Checkbox(Optional ByVal DisableFlag As Boolean = False)
+    Private Sub DisableGrid2Checkbox(Optional ByVal parEnableFlag As Boolean = False)
         Dim objItem As Control
         With DataGrid2
             objItem = .Controls(0).Controls(0)
             Try
-                CType(objItem.FindControl("CBdgSelectAll1"), CheckBox).Enabled = DisableFlag
+                CType(objItem.FindControl("CBdgSelectAll1"), CheckBox).Enabled = parEnableFlag
             Catch ex As Exception
             End Try
         End With
@@ -1151,12 +1151,12 @@ Partial Public Class FrmCashReceive
 
         Dim intLoopA, intLoopC As Integer
         Dim objCbox As HtmlControls.HtmlInputCheckBox
-        Dim EditDisableFlag As Boolean
+        Dim blnEditMode As Boolean
 
         If ViewState("strWorkStatus") = "add" OrElse ViewState("strWorkStatus") = "edit" Then
-            EditDisableFlag = True
+            blnEditMode = True
         Else
-            EditDisableFlag = False
+            blnEditMode = False
         End If
         With objDT_Scan
             For intLoopC = 0 To .Rows.Count - 1
@@ -1176,7 +1176,7 @@ Partial Public Class FrmCashReceive
                        .Rows(intLoopC)("acvSubNo") = Val(CType(DataGrid2.Items(intLoopA).FindControl("labacvSubNo"), Label).Text) Then
                         If objCbox IsNot Nothing AndAlso Not objCbox.Disabled Then   'a locked line stays as it is
                             objCbox.Checked = True
-                            objCbox.Disabled = IIf(EditDisableFlag = True, False, True)
+                            objCbox.Disabled = IIf(blnEditMode = True, False, True)
                         End If
                         Exit For
                     End If

@@ -40,7 +40,7 @@ Partial Public Class FrmCashReturn
             ' come from the batch lines as they stand now.
             SaveDetailNoInPayVisa(intDefYear, TBCsmBatchNo.ToolTip, objSqlCm, objSqlTrans, objSqlCn)
             DB.Cash.DAT.BaseFun.UpdateAccPassFlag(intDefYear, TBCsmBatchNo.ToolTip, IIf(CBAccPassFlag.Checked = True, "1", "0"), strAccPassDate, strDefUserName, strNewAccVisaData, objSqlCn, objSqlCm, objSqlTrans, strAutoPass, IIf(CBAccUnitPassFlag.Checked = True, "1", "0"))
-            Dim sngCsmAmt As Double = 0
+            Dim dblCsmAmt As Double = 0
             With DataGrid2
                 ' With an empty grid the loop does not run, and a total of 0 is still written
                 ' to the batch.
@@ -77,12 +77,12 @@ Partial Public Class FrmCashReturn
                     ' Thousands separators are stripped before Val, so "1,234.50" adds 1234.5.
                     ' Val reads up to the first character it cannot parse, and an empty label
                     ' adds 0.
-                    sngCsmAmt = sngCsmAmt + Val(Replace(CType(.Items(i).FindControl("LBdgMoney"), Label).Text, ",", ""))
+                    dblCsmAmt = dblCsmAmt + Val(Replace(CType(.Items(i).FindControl("LBdgMoney"), Label).Text, ",", ""))
                     DB.Cash.DAT.Cash1.GetUpdateData(strAccPassFlag, "0", strAccPassFlag, "0", intDefYear, TBCsmBatchNo.ToolTip, intAcmYear, intAcmNo, intAcvNo, intAcmNo1, intAcvNo1, intAcmNo2, intAcvNo2, intAcpPayYear, intAcpPayNo, intAcvSubNO, strAccVisaNo, Nothing, objSqlCm, objSqlCn, objSqlTrans, strModFlag, strAutoPass, "1", intAcpPayNo1, intAcvSubNo1)
                 Next
             End With
             '計算小計並塞值至主檔來處理相關欄位
-            DB.Cash.DAT.DiffUpdate.UpdateCashMainDT(intDefYear, TBCsmBatchNo.ToolTip, "1", objSqlCm, objSqlCn, objSqlTrans, sngCsmAmt)
+            DB.Cash.DAT.DiffUpdate.UpdateCashMainDT(intDefYear, TBCsmBatchNo.ToolTip, "1", objSqlCm, objSqlCn, objSqlTrans, dblCsmAmt)
             ' Runs only after the detail lines are saved. The voucher number looked up here is
             ' then unlinked from payments that are not in this batch.
             If strUseAccSysAccVisaNo = "1" Then
@@ -261,14 +261,14 @@ Partial Public Class FrmCashReturn
     ''' parSqlCm must be supplied despite being Optional, because its CommandText is set
     ''' directly. Year and batch number are Integers, so only digits reach the SQL text.
     ''' </summary>
-    Private Sub SaveDetailNoInPayVisa(ByVal parAcmYear As Integer, ByVal parCsmNo As Integer, Optional ByRef parSqlCm As SqlCommand = Nothing, Optional ByRef parTrans As SqlTransaction = Nothing, Optional ByVal parCn As SqlConnection = Nothing)
+    Private Sub SaveDetailNoInPayVisa(ByVal parCsmYear As Integer, ByVal parCsmNo As Integer, Optional ByRef parSqlCm As SqlCommand = Nothing, Optional ByRef parTrans As SqlTransaction = Nothing, Optional ByVal parCn As SqlConnection = Nothing)
         Dim strSqlStat As String = " Update actPayVisa Set FK_DetailNo= CD1.csmOrderFlag  "
         ' The match uses ten key columns. acpPayNo1 and acvSubNo1 are not part of it, and
         ' actPayVisa rows with no batch line are left unchanged.
         strSqlStat = strSqlStat & " From cashDtl1 CD1 Join actPayVisa PV On PV.acmYear=CD1.acmYear And PV.acmNo=CD1.acmNo And PV.acvNo=CD1.acvNo 
                And PV.acmNo1=CD1.acmNo1 And PV.acvNo1=CD1.acvNo1 And PV.acmNo2=CD1.acmNo2 And PV.acvNo2=CD1.acvNo2 
                And PV.acpPayYear =CD1.acpPayYear And PV.acpPayNo=CD1.acpPayNo And PV.acvSubNo=CD1.acvSubNo 
-       Where CD1.csmYear=" & parAcmYear & " And csmNo=" & parCsmNo
+       Where CD1.csmYear=" & parCsmYear & " And csmNo=" & parCsmNo
         parSqlCm.CommandText = strSqlStat
         ToolsFun.MsDbFun.GetDbExec(parSqlCm, parCn, parTrans)
 
@@ -342,10 +342,10 @@ Partial Public Class FrmCashReturn
     ''' payment is not a line of this batch. Rows with a NULL FK_VisaNo never match, and a
     ''' parVisaNo of 0 matches only rows holding 0.
     ''' </summary>
-    Private Sub ClearVisaNoNotThisCsmNo(ByVal parAcmYear As Integer, ByVal parCsmNo As Integer, ByVal parVisaNo As Integer, Optional ByVal parSqlCm As SqlClient.SqlCommand = Nothing, Optional ByVal parSqlCn As SqlConnection = Nothing, Optional ByVal parSqlTrans As SqlClient.SqlTransaction = Nothing)
+    Private Sub ClearVisaNoNotThisCsmNo(ByVal parCsmYear As Integer, ByVal parCsmNo As Integer, ByVal parVisaNo As Integer, Optional ByVal parSqlCm As SqlClient.SqlCommand = Nothing, Optional ByVal parSqlCn As SqlConnection = Nothing, Optional ByVal parSqlTrans As SqlClient.SqlTransaction = Nothing)
         Dim strSqlStat As String = " Update actPayVisa Set FK_VisaNo=Null, FK_DetailNo= Null 
                From actPayVisa PV  Where FK_VisaNo=" & parVisaNo & "
-                   And Not Exists (Select * From cashDtl1 CD1 Where CD1.csmYear=" & parAcmYear & " And  CD1.csmNo=" & parCsmNo & "
+                   And Not Exists (Select * From cashDtl1 CD1 Where CD1.csmYear=" & parCsmYear & " And  CD1.csmNo=" & parCsmNo & "
                                        And CD1.acmYear = PV.acmYear And CD1.acmNo = PV.acmNo And CD1.acvNo = PV.acvNo 
                                        And CD1.acmNo1=PV.acmNo1 And CD1.acvNo1=PV.acvNo1 
                                        And CD1.acmNo2=PV.acmNo2 And CD1.acvNo2=pv.acvNo2 

@@ -116,9 +116,9 @@ Partial Public Class FrmCashReturn
             If Me.ViewState("strWorkStatus") <> "add" AndAlso Me.ViewState("strWorkStatus") <> "edit" Then
                 If DataGrid1.Items.Count > 0 Then
                     CheckGrid1IndexValide()
-                    If strAddNo <> 0 Then
-                        MoveToCurrentData(strAddNo, Nothing, Nothing, Nothing, Nothing, tmpUserList)
-                        strAddNo = 0
+                    If intAddNo <> 0 Then
+                        MoveToCurrentData(intAddNo, Nothing, Nothing, Nothing, Nothing, tmpUserList)
+                        intAddNo = 0
                     Else
                         GetCurrentData(DataGrid1.Items(DataGrid1.SelectedIndex).Cells(2).Text, parCsCode:="'" & CType(DataGrid1.Items(DataGrid1.SelectedIndex).FindControl("LBSort"), Label).ToolTip.Split(",")(0) & "'")
                     End If
@@ -375,7 +375,7 @@ Partial Public Class FrmCashReturn
             Else
                 If Me.ViewState("strWorkStatus") = "add" Then
                     If UpdateAddData() = "N" Then Exit Sub
-                    strAddNo = TBCsmBatchNo.ToolTip
+                    intAddNo = TBCsmBatchNo.ToolTip
                     ClearGrid1Index()
                 End If
             End If

@@ -151,9 +151,9 @@ Partial Class FrmCashReturn
             If strSentVisaDataToAccSys = "1" Then
                 ' Runs only when both the config setting and the checkbox are on.
                 If CBAccPassFlag.Checked Then
-                    Dim intUpdateAccExchNoCount As Integer = 0
-                    DB.ActToOldAcc.BIZ.PayVisaToAccData.ChkAccExchNo(intDefYear, 0, 0, 0, 0, 0, 0, 0, 0, 0, TBCsmBatchNo.ToolTip, Nothing, "0", cmmCmd, cnnConn, Tran, intUpdateAccExchNoCount)
-                    ClearVisaNoNotThisCsmNo(intDefYear, TBCsmBatchNo.ToolTip, Val(intUpdateAccExchNoCount), cmmCmd, cnnConn, Tran)
+                    Dim intAccNo As Integer = 0
+                    DB.ActToOldAcc.BIZ.PayVisaToAccData.ChkAccExchNo(intDefYear, 0, 0, 0, 0, 0, 0, 0, 0, 0, TBCsmBatchNo.ToolTip, Nothing, "0", cmmCmd, cnnConn, Tran, intAccNo)
+                    ClearVisaNoNotThisCsmNo(intDefYear, TBCsmBatchNo.ToolTip, Val(intAccNo), cmmCmd, cnnConn, Tran)
                 End If
             End If
 

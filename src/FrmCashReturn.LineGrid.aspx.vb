@@ -87,14 +87,14 @@ Partial Public Class FrmCashReturn
         Dim FKeyBox As HtmlInputCheckBox
         Dim PKeyBox As HtmlInputCheckBox
         Dim xTextBox As TextBox
-        Dim swShowNotPay As Boolean
+        Dim blnEditable As Boolean
         ' Rows can be selected and edited only in add or edit mode; any other status locks
         ' them.
         If ViewState("strWorkStatus") = "add" OrElse ViewState("strWorkStatus") = "edit" Then
-            swShowNotPay = True
-            DisableGrid2Checkbox(swShowNotPay)
+            blnEditable = True
+            DisableGrid2Checkbox(blnEditable)
         Else
-            swShowNotPay = False
+            blnEditable = False
             DisableGrid2Checkbox(False)
         End If
         If objGrid2DT.Rows.Count > 0 Then
@@ -123,15 +123,15 @@ Partial Public Class FrmCashReturn
                         If Not FKeyBox Is Nothing Then
                             ' A zero or blank tmp value leaves the select box unchecked.
                             FKeyBox.Checked = IIf(Val(objGrid2DT.Rows(n)("tmp") & "") = 0, False, True)
-                            FKeyBox.Disabled = IIf(swShowNotPay = True, False, True)
+                            FKeyBox.Disabled = IIf(blnEditable = True, False, True)
                         End If
                         PKeyBox = CType(pItem.FindControl("CBdgPassFlag"), HtmlInputCheckBox)
                         xTextBox = CType(pItem.FindControl("txt_RejectCause"), TextBox)
                         If Not PKeyBox Is Nothing Then
-                            PKeyBox.Disabled = IIf(swShowNotPay = True, False, True)
+                            PKeyBox.Disabled = IIf(blnEditable = True, False, True)
                         End If
                         If Not xTextBox Is Nothing Then
-                            xTextBox.Enabled = swShowNotPay
+                            xTextBox.Enabled = blnEditable
                         End If
 
                         PKeyBox.Checked = IIf(Val(objGrid2DT.Rows(n)("csmReturnFlag") & "") = 0, False, True)
@@ -255,19 +255,19 @@ Partial Public Class FrmCashReturn
         End If
     End Sub
 
-    Private Sub DisableGrid2Checkbox(Optional ByVal DisableFlag As Boolean = False)
+    Private Sub DisableGrid2Checkbox(Optional ByVal parEnableFlag As Boolean = False)
         With DataGrid2
             ' The first child of the first control is the grid's header row, which holds the
             ' select-all boxes.
             Dim ctlTitle = .Controls(0).Controls(0)
             Try
                 ' A True argument enables the header boxes.
-                CType(ctlTitle.FindControl("CBdgSelectAll2"), CheckBox).Enabled = DisableFlag
+                CType(ctlTitle.FindControl("CBdgSelectAll2"), CheckBox).Enabled = parEnableFlag
                 ' In mode 2 the first select-all box is always disabled.
                 If strModFlag = "2" Then
                     CType(ctlTitle.FindControl("CBdgSelectAll1"), CheckBox).Enabled = False
                 Else
-                    CType(ctlTitle.FindControl("CBdgSelectAll1"), CheckBox).Enabled = DisableFlag
+                    CType(ctlTitle.FindControl("CBdgSelectAll1"), CheckBox).Enabled = parEnableFlag
                 End If
             Catch ex As Exception
             End Try

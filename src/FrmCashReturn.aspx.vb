@@ -61,11 +61,7 @@ Partial Public Class FrmCashReturn
 
     Dim intDefMonth As Integer    ''默认的月
     Dim BindFlag As Boolean = False
-    ''' <summary>
-    ''' Declared as Integer despite its prefix, so it starts at 0 and any value assigned to it must
-    ''' convert to a whole number.
-    ''' </summary>
-    Dim strAddNo As Integer    ''增加报支开始单号
+    Dim intAddNo As Integer    ''增加报支开始单号
     Dim strDefUserNo As String    ''默认工号
     Dim strDefDepNo As String    ''默认组织代码
     Dim strDefDepName As String    ''默认组织（名称）

@@ -82,40 +82,40 @@ Partial Public Class FrmCashReturn
         strLoginDepNo = Session("Login_UnitNo")
         strLoginUserNo = Session("Login_UserNo")
 
-        Dim strMenuID, strSearchString() As String
+        Dim strMenuID, strModeAry() As String
         Dim intIndex As Integer
-        Dim SqlTmp As SortedList
+        Dim objSortmnu As SortedList
 
         strMenuID = Request.QueryString("MenuID")
         ' In VB a string compared with Nothing is compared with "", so a missing or empty MenuID
         ' is refused.
         If strMenuID <> Nothing Then
-            SqlTmp = DB.SystemData.DAT.SysDataDT.GetMenuModeDT(strMenuID, Nothing)
+            objSortmnu = DB.SystemData.DAT.SysDataDT.GetMenuModeDT(strMenuID, Nothing)
 
             ' Appending "" turns a missing or null PK_MnuNo into "", so an unknown menu also
             ' counts as no permission. Response.End stops the page, so nothing below runs.
-            If SqlTmp("PK_MnuNo") & "" = "" Then
+            If objSortmnu("PK_MnuNo") & "" = "" Then
                 WebMsgFun.Show("您沒有權限進入此單元。")
                 Response.End()
             Else
                 ' mnuMode is a list of key=value pairs joined by "&". For example,
                 ' "mod=4&csmKind=2" gives strModFlag "4" and strCsmKind "2". mod, csmKind and
                 ' AutoPass match in any case; UnitFilter, point and myself must match exactly.
-                strSearchString = Split(SqlTmp("mnuMode") & "", "&")
-                For intIndex = 0 To UBound(strSearchString)
-                    If LCase(Split(strSearchString(intIndex), "=")(0)) = "mod" Then
+                strModeAry = Split(objSortmnu("mnuMode") & "", "&")
+                For intIndex = 0 To UBound(strModeAry)
+                    If LCase(Split(strModeAry(intIndex), "=")(0)) = "mod" Then
                         '子單元狀態   1 = 申請 2 = 査詢 3 = 匯款 4 = Sort回傳 5 = 出納付款
-                        strModFlag = Split(strSearchString(intIndex), "=")(1)
-                    ElseIf LCase(Split(strSearchString(intIndex), "=")(0)) = LCase("csmKind") Then
-                        strCsmKind = Split(strSearchString(intIndex), "=")(1)
-                    ElseIf LCase(Split(strSearchString(intIndex), "=")(0)) = LCase("AutoPass") Then
-                        strAutoPass = Split(strSearchString(intIndex), "=")(1)
-                    ElseIf Split(strSearchString(intIndex), "=")(0) = "UnitFilter" Then
-                        strUnitFilter = Split(strSearchString(intIndex), "=")(1)
-                    ElseIf Split(strSearchString(intIndex), "=")(0) = "point" Then
-                        strCskStatus = Split(strSearchString(intIndex), "=")(1)
-                    ElseIf Split(strSearchString(intIndex), "=")(0) = "myself" Then
-                        strMyself = Split(strSearchString(intIndex), "=")(1)
+                        strModFlag = Split(strModeAry(intIndex), "=")(1)
+                    ElseIf LCase(Split(strModeAry(intIndex), "=")(0)) = LCase("csmKind") Then
+                        strCsmKind = Split(strModeAry(intIndex), "=")(1)
+                    ElseIf LCase(Split(strModeAry(intIndex), "=")(0)) = LCase("AutoPass") Then
+                        strAutoPass = Split(strModeAry(intIndex), "=")(1)
+                    ElseIf Split(strModeAry(intIndex), "=")(0) = "UnitFilter" Then
+                        strUnitFilter = Split(strModeAry(intIndex), "=")(1)
+                    ElseIf Split(strModeAry(intIndex), "=")(0) = "point" Then
+                        strCskStatus = Split(strModeAry(intIndex), "=")(1)
+                    ElseIf Split(strModeAry(intIndex), "=")(0) = "myself" Then
+                        strMyself = Split(strModeAry(intIndex), "=")(1)
                     End If
                 Next
             End If

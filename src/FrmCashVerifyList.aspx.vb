@@ -326,10 +326,10 @@ Public Class FrmCashVerifyList : Inherits System.Web.UI.Page
                 For i As Integer = 0 To .Items.Count - 1
                     '取出值
                     Dim tmpCsmNo As Integer = CType(CType(.Items(i).FindControl("lab_ItemNum"), Label).ToolTip, Integer) '取出itemNum資料
-                    ' The item number is read from the fourth cell by position. Reordering the
+                    ' The batch year is read from the fourth cell by position. Reordering the
                     ' grid columns in the markup changes what is read here, and non-numeric text
                     ' throws and ends up in the catch below.
-                    Dim tmpCsmSerial As Integer = CType(.Items(i).Cells(3).Text, Integer) '取出項次
+                    Dim tmpCsmYear As Integer = CType(.Items(i).Cells(3).Text, Integer) '取出年度
 
                     Dim tmpCheckStatus As CheckBox = CType(.Items(i).FindControl("CBdgSelect"), CheckBox) '取出是否打勾
 
@@ -348,7 +348,7 @@ Public Class FrmCashVerifyList : Inherits System.Web.UI.Page
                                     '確認要自動通過會計傳單位嗎
                                     If tmpCheckCode = "1" And tmpUnitFlag = "0" And strAutoPass = "1" Then '已審查的單子，如主管要改，則確認後，預設為待審查的
                                         DB.Cash.DAT.BaseFun.UpdateVerifyAccPassFlag(
-                                                                tmpCsmSerial,
+                                                                tmpCsmYear,
                                                                 tmpCsmNo,
                                                                 CStr(IIf(tmpCheckStatus.Checked = True, "1", "0")),
                                                                 CStr(IIf(tmpCheckStatus.Checked = True, "1", "0")),
@@ -356,7 +356,7 @@ Public Class FrmCashVerifyList : Inherits System.Web.UI.Page
                                                                 Nothing, Nothing, Nothing, Nothing, Nothing, Nothing,
                                                                 objConn, CMD, trans, "0")
                                         DB.Cash.DAT.BaseFun.UpdateVerifyAccPassFlag_Dtl1(
-                                                                tmpCsmSerial,
+                                                                tmpCsmYear,
                                                                 tmpCsmNo,
                                                                 CStr(IIf(tmpCheckStatus.Checked = True, "1", "0")),
                                                                 CStr(IIf(tmpCheckStatus.Checked = True, "1", "0")),
@@ -365,7 +365,7 @@ Public Class FrmCashVerifyList : Inherits System.Web.UI.Page
                                     End If
                                     '會計審查
                                     DB.Cash.DAT.BaseFun.UpdateVerifyAccPassFlag(
-                                                                tmpCsmSerial,
+                                                                tmpCsmYear,
                                                                 tmpCsmNo,
                                                                 CStr(IIf(tmpCheckStatus.Checked = True, "1", "0")),
                                                                 "0",
@@ -376,7 +376,7 @@ Public Class FrmCashVerifyList : Inherits System.Web.UI.Page
 
                                     '會計審查印出筆數檔未通過
                                     DB.Cash.DAT.BaseFun.UpdateVerifyAccPassFlag_Dtl1(
-                                                                tmpCsmSerial,
+                                                                tmpCsmYear,
                                                                 tmpCsmNo,
                                                                 CStr(IIf(tmpCheckStatus.Checked = True, "1", "0")),
                                                                 "0",
@@ -388,7 +388,7 @@ Public Class FrmCashVerifyList : Inherits System.Web.UI.Page
                             Case "5" '單位
                                 '單位審查
                                 DB.Cash.DAT.BaseFun.UpdateVerifyAccUnitPassFlag(
-                                                                tmpCsmSerial,
+                                                                tmpCsmYear,
                                                                 tmpCsmNo,
                                                                 CStr(IIf(tmpCheckStatus.Checked = True, "1", "0")),
                                                                 strLoginUserName, tmPassDate,
@@ -397,7 +397,7 @@ Public Class FrmCashVerifyList : Inherits System.Web.UI.Page
 
                                 '單位審查印出筆數檔未通過
                                 DB.Cash.DAT.BaseFun.UpdateVerifyAccUnitPassFlag_Dtl1(
-                                                                tmpCsmSerial,
+                                                                tmpCsmYear,
                                                                 tmpCsmNo,
                                                                 CStr(IIf(tmpCheckStatus.Checked = True, "1", "0")),
                                                                 Nothing,
@@ -415,7 +415,7 @@ Public Class FrmCashVerifyList : Inherits System.Web.UI.Page
                                     '確認要自動通過會計傳單位嗎
                                     If tmpCheckCode = "1" And strAutoPass = "1" Then
                                         DB.Cash.DAT.BaseFun.UpdateVerifyAccPassFlag(
-                                                                tmpCsmSerial,
+                                                                tmpCsmYear,
                                                                 tmpCsmNo,
                                                                 CStr(IIf(tmpCheckStatus.Checked = True, "1", "0")),
                                                                 CStr(IIf(tmpCheckStatus.Checked = True, "1", "0")),
@@ -423,7 +423,7 @@ Public Class FrmCashVerifyList : Inherits System.Web.UI.Page
                                                                 Nothing, Nothing, Nothing, Nothing, Nothing, Nothing,
                                                                 objConn, CMD, trans, strReject)
                                         DB.Cash.DAT.BaseFun.UpdateVerifyAccPassFlag_Dtl1(
-                                                                tmpCsmSerial,
+                                                                tmpCsmYear,
                                                                 tmpCsmNo,
                                                                 CStr(IIf(tmpCheckStatus.Checked = True, "1", "0")),
                                                                 CStr(IIf(tmpCheckStatus.Checked = True, "1", "0")),
@@ -432,7 +432,7 @@ Public Class FrmCashVerifyList : Inherits System.Web.UI.Page
                                     End If
                                     '會計審查
                                     DB.Cash.DAT.BaseFun.UpdateVerifyAccPassFlag(
-                                                                tmpCsmSerial,
+                                                                tmpCsmYear,
                                                                 tmpCsmNo,
                                                                 CStr(IIf(tmpCheckStatus.Checked = True, "1", "0")),
                                                                 "0",
@@ -442,7 +442,7 @@ Public Class FrmCashVerifyList : Inherits System.Web.UI.Page
 
                                     '會計審查印出筆數檔未通過
                                     DB.Cash.DAT.BaseFun.UpdateVerifyAccPassFlag_Dtl1(
-                                                                tmpCsmSerial,
+                                                                tmpCsmYear,
                                                                 tmpCsmNo,
                                                                 CStr(IIf(tmpCheckStatus.Checked = True, "1", "0")),
                                                                 "0",
@@ -453,7 +453,7 @@ Public Class FrmCashVerifyList : Inherits System.Web.UI.Page
                             Case "5" '單位
                                 '單位審查
                                 DB.Cash.DAT.BaseFun.UpdateVerifyAccUnitPassFlag(
-                                                                tmpCsmSerial,
+                                                                tmpCsmYear,
                                                                 tmpCsmNo,
                                                                 CStr(IIf(tmpCheckStatus.Checked = True, "1", "0")),
                                                                 strLoginUserName, tmPassDate,
@@ -462,7 +462,7 @@ Public Class FrmCashVerifyList : Inherits System.Web.UI.Page
 
                                 '單位審查印出筆數檔未通過
                                 DB.Cash.DAT.BaseFun.UpdateVerifyAccUnitPassFlag_Dtl1(
-                                                                tmpCsmSerial,
+                                                                tmpCsmYear,
                                                                 tmpCsmNo,
                                                                 CStr(IIf(tmpCheckStatus.Checked = True, "1", "0")),
                                                                 Nothing,

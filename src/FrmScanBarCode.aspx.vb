@@ -351,7 +351,7 @@ Partial Class FrmScanBarCode
     Private Sub SumDataGrid2Data()
         Dim i As Integer
         Dim intCsmScheCnt As Integer
-        Dim sglCsmScheMoney As Double
+        Dim dblCsmScheMoney As Double
 
         With DataGrid2
             For i = 0 To .Items.Count - 1
@@ -360,14 +360,14 @@ Partial Class FrmScanBarCode
 
                 If CBdgSelect.Checked Then
                     intCsmScheCnt = intCsmScheCnt + 1
-                    sglCsmScheMoney = sglCsmScheMoney + Val(Replace(LBdgMoney.Text, ",", ""))
+                    dblCsmScheMoney = dblCsmScheMoney + Val(Replace(LBdgMoney.Text, ",", ""))
                 End If
             Next
 
         End With
 
         TBCsmCnt.Text = intCsmScheCnt
-        TBCsmMoney.Text = sglCsmScheMoney
+        TBCsmMoney.Text = dblCsmScheMoney
     End Sub
 #End Region
 

@@ -686,13 +686,13 @@ Public Class FrmSetKind
     ''' <returns></returns>
     ''' <remarks></remarks>
     Private Function GetBasicDataStopDate(ByVal parWorkYear As Integer, ByVal parWorkMonth As Integer) As String
-        Dim strYear As String
+        Dim strStopDate As String
         If parWorkYear = System.DateTime.Today.Year - 1911 Then
-            strYear = parWorkYear + 1911 & "/" & parWorkMonth & "/" & System.DateTime.DaysInMonth(parWorkYear + 1911, parWorkMonth)
+            strStopDate = parWorkYear + 1911 & "/" & parWorkMonth & "/" & System.DateTime.DaysInMonth(parWorkYear + 1911, parWorkMonth)
         Else
-            strYear = CInt(parWorkYear + 1911) & "/12/31"
+            strStopDate = CInt(parWorkYear + 1911) & "/12/31"
         End If
-        Return strYear
+        Return strStopDate
     End Function
     Private Sub btn_delete_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btn_delete.Click
         Dim dbTrans As SqlTransaction
