@@ -42,8 +42,6 @@ Partial Public Class FrmCashIn
         '去session檢查是否有這人若沒有導向到login中
         CheckSession(Me, Session.Item("Default_UserName"), 1)
 
-        intDefYear = Session.Item("Default_Year")     '取出預設年度
-        intDefMonth = Session.Item("Default_Month")   '取出預設月份
         intDefYear = Session.Item("Default_Year")     '取出登入者選定的預設年度
         intDefMonth = Session.Item("Default_Month")   '取出登入者選定的預設月份
 

@@ -19,11 +19,9 @@ Partial Public Class FrmCashReceive
     Dim strUnitFilter As String      '可視單位篩選
     Dim objCashKindDT As DataTable      '現金種類
 
-    Dim objSelDepData As DataTable   '列表篩選的科室資料
     Dim strCsmKind As String       'D:請示外出；0:零用金報帳；1:零用金領用；2:零用金還補；3:員工借支；4:員工還款
     '現金出納控制人員工號
     Dim strCsCodeList As String
-    Dim strCrCodeList As String
     Dim objDT_CashKindUser As DataTable ' 現金種類人員資料   
     '預設的使用者資料
     Dim strDefUserNo As String       '使用者帳號
@@ -39,7 +37,6 @@ Partial Public Class FrmCashReceive
     Dim strLoginDepName As String      '使用者科室名稱
 
     Dim objGrid2DT As New DataTable
-    Dim objDT_unReload As DataTable
 
     '---------------------------------------------------
     Dim ReloadFlag As Boolean
@@ -73,13 +70,10 @@ Partial Public Class FrmCashReceive
 
 
         Dim objDT_KindSort As DataTable
-        Dim pub_BIZ As New DB.Base.BIZ.BaseBIZ
         DB.LSBAct.DAT.BasicData.CheckSession(Me, Session("Default_UserName"), 1)
         intDefYear = Session("Default_Year")
         intDefMonth = Session("Default_Month")
 
-        intDefYear = Session("Default_Year")
-        intDefMonth = Session("Default_Month")
         strDefDepNo = Session("Default_UnitNo")
         strDefUserNo = Session("Default_UserNo")
         strDefUserName = Session("Default_UserName")
@@ -128,15 +122,10 @@ Partial Public Class FrmCashReceive
         objDT_KindSort = DB.Cash.DAT.CtrlSet.GetCashCsDT(strCsmKind) '現金種類分類資料表
         If objDT_KindSort.Rows.Count > 0 Then
             SortFlag = True
-            If objDT_CashKindUser.Rows.Count = 0 Then
-                strCsCodeList = GetCsCodeListData() '取得現金種類分類人員資料
-            Else
-                strCsCodeList = GetCsCodeListData() '取得現金種類分類人員資料
-            End If
+            strCsCodeList = GetCsCodeListData() '取得現金種類分類人員資料
         Else
             SortFlag = False
             strCsCodeList = ""
-            strCrCodeList = ""
         End If
 
         '按第一下進入畫面
@@ -664,7 +653,6 @@ Partial Public Class FrmCashReceive
 
     Private Function CheckAllInputData()
         Dim strMessage As String
-        Dim blnCheckFlag As Boolean = False
 
         '檢查日期
         If Trim(TBCsmDate.Text) <> "" Then
@@ -678,7 +666,7 @@ Partial Public Class FrmCashReceive
             End If
         End If
 
-        Dim intLoop As Integer, intCnt As Integer
+        Dim intLoop As Integer
         Dim dblSubMoney As Double
         dblSubMoney = 0
         For intLoop = 0 To objGrid2DT.Rows.Count - 1
@@ -698,7 +686,6 @@ Partial Public Class FrmCashReceive
         Dim mySqlConn As SqlClient.SqlConnection
         Dim myCmd As SqlClient.SqlCommand
         Dim myTrans As SqlClient.SqlTransaction
-        Dim strSql As String
 
 
         mySqlConn = MsDbFun.NewConn()
@@ -742,7 +729,6 @@ Partial Public Class FrmCashReceive
         Dim mySqlConn As SqlClient.SqlConnection
         Dim myCmd As SqlClient.SqlCommand
         Dim myTrans As SqlClient.SqlTransaction
-        Dim strSql As String
 
         mySqlConn = MsDbFun.NewConn()
         mySqlConn.Open()
@@ -795,8 +781,6 @@ Partial Public Class FrmCashReceive
         Dim mySqlConn As SqlClient.SqlConnection
         Dim myCmd As SqlClient.SqlCommand
         Dim myTrans As SqlClient.SqlTransaction
-        Dim strSql As String
-        Dim mydr As DataRow
         Dim intLoop As Integer
 
 
@@ -813,7 +797,6 @@ Partial Public Class FrmCashReceive
             '新增主檔
             If DB.Cash.DAT.BaseCash.InsertCashMainData(intDefYear, TBCsmNo.ToolTip, TBCsmDate.Text, TBCsmDate.Text, TBMemo.Text, TBCsmCnt.Text, Val(Replace(TBCsmMoney.Text, ",", "")), , , , True, strLoginUserName, , , , myCmd, myTrans) = "Y" Then
 
-                strCsCode = ""
                 strCsCode = ddl_SortList.SelectedValue
                 intCnOrderNo = DB.Cash.DAT.CtrlSet.GetMaxCnOrderNoData("0", strCsmKind, strDefUserName, intDefYear, strCsCode, ddl_cashRoster.SelectedValue)
                 DB.Cash.DAT.CtrlSet.InsertCashOrderNoData(strCsCode, "0", strCsmKind, TBCsmNo.ToolTip, intDefYear, intCnOrderNo, , , mySqlConn, myTrans)
@@ -1213,11 +1196,11 @@ Partial Public Class FrmCashReceive
         SaveGrid2Data()
         If ViewState("strWorkStatus") = "edit" Then
             BIZ.Cash.DAT.CachChange.CheckDiffrenceData("0", intDefYear, CType(CType(DataGrid1.Items(DataGrid1.SelectedIndex).FindControl("LBCsmNo"), Label).ToolTip, Integer))
-            Dim objDT_unReload As DataTable = DB.Cash.DAT.DiffUpdate.UpdateCashCntMoneyDT(intDefYear, CType(TBCsmNo.ToolTip, Integer), "")
-            If objDT_unReload.Rows.Count > 0 Then
-                TBCsmCnt.Text = objDT_unReload.Rows(0)("CNT").ToString
+            Dim objDT_CntMoney As DataTable = DB.Cash.DAT.DiffUpdate.UpdateCashCntMoneyDT(intDefYear, CType(TBCsmNo.ToolTip, Integer), "")
+            If objDT_CntMoney.Rows.Count > 0 Then
+                TBCsmCnt.Text = objDT_CntMoney.Rows(0)("CNT").ToString
                 Dim totalMoney As Decimal = 0
-                Decimal.TryParse(objDT_unReload.Rows(0)("totalMoney").ToString, totalMoney)
+                Decimal.TryParse(objDT_CntMoney.Rows(0)("totalMoney").ToString, totalMoney)
                 TBCsmMoney.Text = totalMoney.ToString("#,0")
             End If
         End If

@@ -44,8 +44,7 @@ Partial Public Class FrmCashReturn
             With DataGrid2
                 ' With an empty grid the loop does not run, and a total of 0 is still written
                 ' to the batch.
-                Dim numItemCount As Int32 = .Items.Count - 1
-                For i As Int32 = 0 To numItemCount
+                For i As Int32 = 0 To .Items.Count - 1
                     ' The label text is converted to Integer. Text that is not a number
                     ' throws, and the Exception handler below rolls back the whole batch.
                     Dim intAcmYear As Integer = CType(.Items(i).FindControl("LBdgAcmYear"), Label).Text
@@ -62,15 +61,11 @@ Partial Public Class FrmCashReturn
                     Dim intAcvSubNo1 As Integer = CType(.Items(i).FindControl("LBdgAcvSubNo1"), Label).Text
                     Dim strAccVisaNo As String
                     Dim strAccPassFlag As String
-                    Dim strAccUnitPassFlag As String
-                    ' The unit flag follows the accounting flag, so withdrawing approval
-                    ' withdraws both. The voucher number is blank in both cases.
+                    ' The voucher number is blank in both cases.
                     If CBAccPassFlag.Checked = False Then
-                        strAccUnitPassFlag = "0"
                         strAccPassFlag = "0"
                         strAccVisaNo = ""
                     Else
-                        strAccUnitPassFlag = "1"
                         strAccPassFlag = "1"
                         strAccVisaNo = ""
                     End If

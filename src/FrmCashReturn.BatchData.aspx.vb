@@ -162,10 +162,10 @@ Partial Public Class FrmCashReturn
                 Else
                     If parRow("UnitPassFlag") & "" = "1" AndAlso CBAccUnitPassFlag.Checked = False Then
                         CBAccPassFlag.Enabled = False : CBAccPassFlag.AutoPostBack = False
-                        CBAccUnitPassFlag.Enabled = False : CBAccUnitPassFlag.Enabled = False
+                        CBAccUnitPassFlag.Enabled = False
                     Else
                         CBAccPassFlag.Enabled = True : CBAccPassFlag.AutoPostBack = True
-                        CBAccUnitPassFlag.Enabled = False : CBAccUnitPassFlag.Enabled = False
+                        CBAccUnitPassFlag.Enabled = False
                     End If
                 End If
             Case "5"  '逾期才需動態層級單位審核
@@ -238,7 +238,6 @@ Partial Public Class FrmCashReturn
         '將 SqlTransaction 物件指派給 SqlCommand 物件的 Transaction 屬性。
         myCmd.Connection = myConn
         myCmd.Transaction = myTrans
-        Dim objCmd As SqlClient.SqlCommand = myCmd
         Try
             '新增寫入會計縣市建銷傳票 20140520
             Dim strSentVisaFlag As String = Val(System.Configuration.ConfigurationManager.AppSettings("SentVisaDataToAccSys") & "")

@@ -23,7 +23,6 @@ Partial Class FrmCashReturn
         Dim Tran As SqlTransaction = cnnConn.BeginTransaction '更新用Transaction
         cmmCmd.Connection = cnnConn
         cmmCmd.Transaction = Tran
-        Dim Command As SqlCommand = cmmCmd
         Dim m_dEditMoney As Double
 
 
@@ -187,7 +186,6 @@ Partial Class FrmCashReturn
         Dim Tran As SqlTransaction = cnnConn.BeginTransaction '更新用Transaction
         cmmCmd.Connection = cnnConn
         cmmCmd.Transaction = Tran
-        Dim Command As SqlCommand = cmmCmd
 
 
 #Region "將資料存入資料庫"

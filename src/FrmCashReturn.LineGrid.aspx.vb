@@ -26,7 +26,7 @@ Partial Public Class FrmCashReturn
     Private Sub SaveGrid2Data2()
         ' Only rows are cleared; the columns set below must already exist on objGrid2DT.
         objGrid2DT.Clear()
-        Dim intYear As Integer = 0, intNo As Integer = 0 '暫時的 nextValues
+        Dim intNo As Integer = 0 '暫時的 nextValues
         Dim selCheckbox As HtmlInputCheckBox
         Dim nrow As DataRow
         With DataGrid2

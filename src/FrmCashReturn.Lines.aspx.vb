@@ -264,7 +264,6 @@ Partial Public Class FrmCashReturn
     ''' </summary>
     Private Sub SaveGrid2Data()    '存進objGrid2DT DataTable
         Dim intMaxOriNo As Integer = 0
-        Dim intMaxNewNo As Integer = 0
         With DataGrid2
             For inti As Integer = 0 To .Items.Count - 1
                 Dim tmpChk As HtmlControls.HtmlInputCheckBox = .Items(inti).FindControl("CBdgSelect")

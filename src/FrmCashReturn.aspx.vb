@@ -96,7 +96,6 @@ Partial Public Class FrmCashReturn
 
     Dim objDT_KeyAndGroupNo As New DataTable
 
-    Dim objDT_unReload As DataTable
     Dim ReloadFlag As Boolean
 
     Dim strMyself As String

@@ -67,8 +67,6 @@ Partial Public Class FrmCashReturn
         intDefYear = Session("Default_Year")
         intDefMonth = Session("Default_Month")
         ''add 960307
-        intDefYear = Session("Default_Year")
-        intDefMonth = Session("Default_Month")
         strDefDepNo = Session("Default_UnitNo")
         strDefUserNo = Session("Default_UserNo")
         strDefUserName = Session("Default_UserName")

@@ -18,7 +18,6 @@ Public Class FrmCashVerifyList : Inherits System.Web.UI.Page
 
     Private objCashKindDT As DataTable
     Private tmpUserList As String
-    Private tmpDepList As String
     Private BindFlag As Boolean = False
     Private strModFlag As String
     Private strReject As String = "0"
@@ -46,8 +45,6 @@ Public Class FrmCashVerifyList : Inherits System.Web.UI.Page
         intDefYear = Session("Default_Year")
         intDefMonth = Session("Default_Month")
 
-        intDefYear = Session("Default_Year")
-        intDefMonth = Session("Default_Month")
         strDefDepNo = Convert.ToString(Session("Default_UnitNo"))
         strDefUserNo = Convert.ToString(Session("Default_UserNo"))
         strDefUserName = Convert.ToString(Session("Default_UserName"))

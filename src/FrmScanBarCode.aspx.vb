@@ -185,13 +185,6 @@ Partial Class FrmScanBarCode
     Private Sub BindGrid2Data()
         Dim i As Integer
         Dim j As Integer
-        Dim blnViewState As Boolean
-
-        If Me.ViewState("strWorkStatus") = "add" OrElse Me.ViewState("strWorkStatus") = "edit" Then
-            blnViewState = True
-        Else
-            blnViewState = False
-        End If
 
         If objGrid2DT.Rows.Count > 0 Then
             For i = 0 To objGrid2DT.Rows.Count - 1
@@ -482,8 +475,6 @@ Partial Class FrmScanBarCode
         ' A new GUID key per import keeps separate selections in the same session apart. The
         ' import page reads the table back by this key.
         Session(strKey) = objGrid2DT
-
-        Dim strUrl As String = "&sName=" & strKey
 
         ' The key is sent back to the page in this text box so that client code can pass it on to
         ' the import page.

@@ -112,11 +112,7 @@ Public Class FrmSetKind
 #Region "DataGrid 設定開始"
     Sub BindGrid()
         Dim dtGrid As DataTable
-        If ddl_default_month.SelectedIndex > 0 Then
-            dtGrid = LoadGridMainData(strCsmKind)
-        Else
-            dtGrid = LoadGridMainData(strCsmKind)
-        End If
+        dtGrid = LoadGridMainData(strCsmKind)
         Dim dvGrid As DataView = dtGrid.DefaultView
         dvGrid.Sort = XSSHtmlEncode(Me.ViewState("SortField")) & ""
         grid_Main.DataSource = dvGrid
@@ -390,7 +386,6 @@ Public Class FrmSetKind
         set_Butten(grid_Main, "S2E")
         set_Editable(True)
         set_Selectable(grid_Main, False)
-        Me.AddingNew = False
     End Sub
     Private Sub btn_cancel_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btn_cancel.Click
         If Me.AddingNew = True Then
@@ -469,13 +464,10 @@ Public Class FrmSetKind
     Private Function UpdateAddCashKindUserData() As String
         Dim dbTrans As SqlTransaction
         Dim dbCn As New SqlConnection(ToolsFun.MsDbFun.GetSqlConnStr()) '儲存資料
-        Dim cmd As New SqlCommand
 #Region "Insert DB"
         Try
             dbCn.Open()
             dbTrans = dbCn.BeginTransaction
-            cmd.Connection = dbCn
-            cmd.Transaction = dbTrans
 
             '新增主檔
             If DB.Cash.DAT.CtrlSet.InsertCashKindUserData(strCsmKind, ddl_cskUser.SelectedValue, ddl_Sort.SelectedValue, ddl_Roster.SelectedValue, , dbCn, dbTrans) <> "Y" Then
@@ -500,13 +492,10 @@ Public Class FrmSetKind
     Private Function UpdateEditCashKindUserData() As String
         Dim dbTrans As SqlTransaction
         Dim dbCn As New SqlConnection(ToolsFun.MsDbFun.GetSqlConnStr()) '儲存資料
-        Dim cmd As New SqlCommand
 #Region "Update DB"
         Try
             dbCn.Open()
             dbTrans = dbCn.BeginTransaction
-            cmd.Connection = dbCn
-            cmd.Transaction = dbTrans
 
             '更新主檔
             If DB.Cash.DAT.CtrlSet.UpdateCashKindUserData(strCsmKind, ddl_cskUser.SelectedValue, ddl_Sort.SelectedValue, ddl_Roster.SelectedValue, , , , dbCn, dbTrans) <> "Y" Then
@@ -532,13 +521,10 @@ Public Class FrmSetKind
         Dim dbTrans As SqlTransaction
 
         Dim dbCn As New SqlConnection(ToolsFun.MsDbFun.GetSqlConnStr()) '儲存資料
-        Dim cmd As New SqlCommand
 #Region "Insert DB"
         Try
             dbCn.Open()
             dbTrans = dbCn.BeginTransaction
-            cmd.Connection = dbCn
-            cmd.Transaction = dbTrans
 
             '新增主檔
             If DB.Cash.DAT.CtrlSet.InsertKindUserData(strCsmKind, ddl_cskUser.SelectedValue, IIf(rb_UnitPassFlag.Checked = True, "1", "0"), , dbCn, dbTrans) <> "Y" Then
@@ -596,13 +582,10 @@ Public Class FrmSetKind
     Private Function UpdateEditKindUserData() As String
         Dim dbTrans As SqlTransaction
         Dim dbCn As New SqlConnection(ToolsFun.MsDbFun.GetSqlConnStr()) '儲存資料
-        Dim cmd As New SqlCommand
 #Region "Update DB"
         Try
             dbCn.Open()
             dbTrans = dbCn.BeginTransaction
-            cmd.Connection = dbCn
-            cmd.Transaction = dbTrans
 
             '更新主檔
             If DB.Cash.DAT.CtrlSet.UpdateKindUserData(strCsmKind, ddl_cskUser.SelectedValue, , , IIf(rb_UnitPassFlag.Checked = True, "1", "0"), , , dbCn, dbTrans) <> "Y" Then
@@ -697,13 +680,10 @@ Public Class FrmSetKind
     Private Sub btn_delete_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btn_delete.Click
         Dim dbTrans As SqlTransaction
         Dim dbCn As New SqlConnection(ToolsFun.MsDbFun.GetSqlConnStr()) '刪除資料
-        Dim cmd As New SqlCommand
 #Region "Delete DB"
         Try
             dbCn.Open()
             dbTrans = dbCn.BeginTransaction
-            cmd.Connection = dbCn
-            cmd.Transaction = dbTrans
             '刪除主檔
             If DB.Cash.DAT.CtrlSet.DeleteCashKindUserData(strCsmKind, ddl_cskUser.SelectedValue, ddl_Sort.SelectedValue, , dbCn, dbTrans) <> "Y" Then
                 WebMsgFun.Show("[cashKindUser]刪除失敗!")

@@ -9,7 +9,6 @@ Public Class FrmShowCash
     Dim strLoginDepName As String
     Dim strDefUserNo As String
     Dim strDefUserName As String
-    Dim strCskStatus As String
     Dim objCashKindDT As DataTable
     Dim strCsCodeList As String = ""
 
@@ -23,8 +22,6 @@ Public Class FrmShowCash
         strDefUserNo = CType(Session("Default_UserNo"), String)
         strDefUserName = CType(Session("Default_UserName"), String)
 
-        Dim ObjCashCsDT As DataTable
-        ObjCashCsDT = DB.Cash.DAT.CtrlSet.GetCashCsDT("0")
         objCashKindDT = DB.Cash.DAT.CtrlSet.GetCashKindUserDT("0", strDefUserName)
         If objCashKindDT.Rows.Count > 0 Then
             strCsCodeList = GetCsCodeListData(objCashKindDT)
@@ -35,9 +32,6 @@ Public Class FrmShowCash
         If Not IsPostBack Then
             '初始化DDL控制项
             BindDDLControlData()
-        End If
-        If objCashKindDT.Rows.Count > 0 Then
-            strCskStatus = objCashKindDT.Rows(0)("cskStatus") & ""
         End If
 
         ' An empty dropdown value falls back to every category assigned to the user. A chosen

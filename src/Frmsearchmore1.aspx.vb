@@ -38,10 +38,7 @@ Partial Public Class FrmSearchMore
     End Sub
 
     Protected Sub btnSearch_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnSearch.Click
-        Dim acmWordNum As String = ""
-        acmWordNum = Trim(Me.txtAcmWordNum.Text)
-
-        LoadGVData(acmWordNum)
+        LoadGVData(Trim(Me.txtAcmWordNum.Text))
     End Sub
 
     Private Sub GV_RowCreated(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.GridViewRowEventArgs) Handles GV.RowCreated
