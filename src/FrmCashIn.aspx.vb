@@ -40,7 +40,7 @@ Partial Public Class FrmCashIn
 
     Protected Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         '去session檢查是否有這人若沒有導向到login中
-        CheckSession(Me, Session.Item("Default_UserName"), 1)
+        CheckSession(Me, Session.Item("Default_UserName"), DB.LSBAct.DAT.UserLevelEnum.AppUser)
 
         intDefYear = Session.Item("Default_Year")     '取出登入者選定的預設年度
         intDefMonth = Session.Item("Default_Month")   '取出登入者選定的預設月份
@@ -333,7 +333,7 @@ Partial Public Class FrmCashIn
     '清空資料輸入欄
     Private Sub TxtClear(Optional ByVal parReSetFlag As Boolean = False)
         If parReSetFlag Then
-            TBCinDate.Text = WDateToCDate(Format(CDate(Now.Date), "yyyy/MM/dd"))
+            TBCinDate.Text = WDateToCDate(Format(Now.Date, "yyyy/MM/dd"))
         Else
             TBCinDate.Text = ""
         End If
@@ -487,7 +487,7 @@ Partial Public Class FrmCashIn
     Private Sub DataGrid1_ItemCreated(ByVal sender As System.Object, ByVal e As System.Web.UI.WebControls.DataGridItemEventArgs) Handles DataGrid1.ItemCreated
         '設定Grid Pager的ColSpan
         If e.Item.ItemType = ListItemType.Pager Then
-            CType(e.Item.Controls(0), TableCell).Attributes.Add("colspan", 8 - 0)
+            CType(e.Item.Controls(0), TableCell).Attributes.Add("colspan", 8)
         End If
 
 

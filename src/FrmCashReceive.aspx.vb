@@ -70,7 +70,7 @@ Partial Public Class FrmCashReceive
 
 
         Dim objDT_KindSort As DataTable
-        DB.LSBAct.DAT.BasicData.CheckSession(Me, Session("Default_UserName"), 1)
+        DB.LSBAct.DAT.BasicData.CheckSession(Me, Session("Default_UserName"), UserLevelEnum.AppUser)
         intDefYear = Session("Default_Year")
         intDefMonth = Session("Default_Month")
 

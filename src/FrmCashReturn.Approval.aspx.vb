@@ -85,7 +85,7 @@ Partial Public Class FrmCashReturn
                 If CBAccPassFlag.Checked = True Then
                     intAccNo = 0
                     DB.ActToOldAcc.BIZ.PayVisaToAccData.ChkAccExchNo(intDefYear, 0, 0, 0, 0, 0, 0, 0, 0, 0, TBCsmBatchNo.ToolTip, Nothing, "0", objSqlCm, objSqlCn, objSqlTrans, intAccNo)
-                    ClearVisaNoNotThisCsmNo(intDefYear, TBCsmBatchNo.ToolTip, Val(intAccNo), objSqlCm, objSqlCn, objSqlTrans)
+                    ClearVisaNoNotThisCsmNo(intDefYear, TBCsmBatchNo.ToolTip, intAccNo, objSqlCm, objSqlCn, objSqlTrans)
                 End If
             End If
             Dim strUpdBatchNoSql As New System.Text.StringBuilder

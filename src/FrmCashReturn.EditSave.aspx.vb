@@ -152,7 +152,7 @@ Partial Class FrmCashReturn
                 If CBAccPassFlag.Checked Then
                     Dim intAccNo As Integer = 0
                     DB.ActToOldAcc.BIZ.PayVisaToAccData.ChkAccExchNo(intDefYear, 0, 0, 0, 0, 0, 0, 0, 0, 0, TBCsmBatchNo.ToolTip, Nothing, "0", cmmCmd, cnnConn, Tran, intAccNo)
-                    ClearVisaNoNotThisCsmNo(intDefYear, TBCsmBatchNo.ToolTip, Val(intAccNo), cmmCmd, cnnConn, Tran)
+                    ClearVisaNoNotThisCsmNo(intDefYear, TBCsmBatchNo.ToolTip, intAccNo, cmmCmd, cnnConn, Tran)
                 End If
             End If
 

@@ -43,7 +43,7 @@ Partial Public Class FrmCashReturn
             ' The numeric batch key is read from the ToolTip, so it must hold an integer by
             ' now. Otherwise CInt throws and the Catch rolls back. The money text loses its
             ' commas first, so "1,234.5" becomes 1234.5.
-            Dim strSaveResult As String = BaseCash.InsertCashMain1Data(intDefYear, CInt(TBCsmBatchNo.ToolTip), strCsmKind, TBCsmSDate.Text, TBCsmEDate.Text, TBCsmBatchNo.Text, TBMemo.Text, objGrid2DT.Rows.Count, CDbl(Val(Replace(TBCsmMoney.Text, ",", ""))), Nothing, Nothing, 0, True, strLoginUserName, False, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, , mytran, mycn)
+            Dim strSaveResult As String = BaseCash.InsertCashMain1Data(intDefYear, CInt(TBCsmBatchNo.ToolTip), strCsmKind, TBCsmSDate.Text, TBCsmEDate.Text, TBCsmBatchNo.Text, TBMemo.Text, objGrid2DT.Rows.Count, Val(Replace(TBCsmMoney.Text, ",", "")), Nothing, Nothing, 0, True, strLoginUserName, False, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, , mytran, mycn)
             If strSaveResult = "Y" Then
                 'For 抽取參數
                 Dim strSortList As String = ""   '排序選項字串

@@ -12,7 +12,7 @@ Partial Public Class FrmCashReturn
             tmpsort = tmpUserList
         Else
             ' The chosen value is HTML-encoded before it is passed on as the sort.
-            tmpsort = CStr(InformationSecurityDefense.Defense_XSS.XSSHtmlEncode(ddl_Sort.SelectedValue))
+            tmpsort = InformationSecurityDefense.Defense_XSS.XSSHtmlEncode(ddl_Sort.SelectedValue)
         End If
         Me.BindGrid1Data(0, Nothing, Nothing, 0, Nothing, Nothing, Nothing, Nothing, Nothing, tmpsort) '重新选择 一览表排序方法后,重新 绑定一览表 资料
 
@@ -191,16 +191,16 @@ Partial Public Class FrmCashReturn
 
         ' Grid data is saved first, so the difference check below sees the current edits.
         SaveGrid2Data() '重新读取前,先检查是否修改了数据
-        Dim acmNo As Integer
-        ' With an empty grid or no row selected acmNo becomes 0. Otherwise the selected row's third
-        ' cell must hold a number.
-        acmNo = If(DataGrid1.Items.Count = 0 OrElse DataGrid1.SelectedIndex < 0, Nothing, DataGrid1.Items(DataGrid1.SelectedIndex).Cells(2).Text)
+        Dim intCsmNo As Integer
+        ' With an empty grid or no row selected intCsmNo becomes 0. Otherwise the selected row's
+        ' third cell must hold a number.
+        intCsmNo = If(DataGrid1.Items.Count = 0 OrElse DataGrid1.SelectedIndex < 0, Nothing, DataGrid1.Items(DataGrid1.SelectedIndex).Cells(2).Text)
 
         If strModFlag = "2" Then
             ' With strModFlag "2" the comparison always runs as "edit", whatever the work status.
-            BIZ.Cash.DAT.CachChange.CheckDiffrenceData(strCsmKind, intDefYear, acmNo, "1", "edit")
+            BIZ.Cash.DAT.CachChange.CheckDiffrenceData(strCsmKind, intDefYear, intCsmNo, "1", "edit")
         Else
-            BIZ.Cash.DAT.CachChange.CheckDiffrenceData(strCsmKind, intDefYear, acmNo, "1", ViewState("strWorkStatus"))
+            BIZ.Cash.DAT.CachChange.CheckDiffrenceData(strCsmKind, intDefYear, intCsmNo, "1", ViewState("strWorkStatus"))
         End If
 
         '如果cnt和money不同，置换buffer

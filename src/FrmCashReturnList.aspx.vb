@@ -63,7 +63,7 @@ Partial Public Class FrmCashReturn
 
     Protected Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
         ' Runs before any Session value below is read.
-        BasicData.CheckSession(Me, Session("Default_UserName"), 1)
+        BasicData.CheckSession(Me, Session("Default_UserName"), DB.LSBAct.DAT.UserLevelEnum.AppUser)
         intDefYear = Session("Default_Year")
         intDefMonth = Session("Default_Month")
         ''add 960307

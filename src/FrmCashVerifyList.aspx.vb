@@ -302,7 +302,7 @@ Public Class FrmCashVerifyList : Inherits System.Web.UI.Page
 
     Private Sub btn_Save_Click(sender As Object, e As EventArgs) Handles btn_Save.Click
         Dim tmPassDate As String = Trim(txt_PassDate.Text)
-        If Trim(tmPassDate <> "") Then tmPassDate = WebDateFun.StrToDate(tmPassDate) & ""
+        If tmPassDate <> "" Then tmPassDate = WebDateFun.StrToDate(tmPassDate) & ""
         ' An empty pass date falls back to today.
         If tmPassDate = "" Then tmPassDate = CStr(DateTime.Today.Date())
 

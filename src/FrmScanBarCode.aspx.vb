@@ -456,7 +456,7 @@ Partial Class FrmScanBarCode
         SaveGrid2Data()
         ' Status "2" and number 0 are passed with the scanned voucher number, which is
         ' HTML-encoded before use in the query.
-        LoadGrid2Data(intDefYear, 0, CStr(2), strCrCode, XSSHtmlEncode(txt_acmWordNum.Text, 0), strPhase)
+        LoadGrid2Data(intDefYear, 0, "2", strCrCode, XSSHtmlEncode(txt_acmWordNum.Text, 0), strPhase)
         SumDataGrid2Data()
 
         ' Clearing the box and refocusing lets the next barcode scan go straight into the input.

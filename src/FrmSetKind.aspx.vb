@@ -673,7 +673,7 @@ Public Class FrmSetKind
         If parWorkYear = System.DateTime.Today.Year - 1911 Then
             strStopDate = parWorkYear + 1911 & "/" & parWorkMonth & "/" & System.DateTime.DaysInMonth(parWorkYear + 1911, parWorkMonth)
         Else
-            strStopDate = CInt(parWorkYear + 1911) & "/12/31"
+            strStopDate = parWorkYear + 1911 & "/12/31"
         End If
         Return strStopDate
     End Function
