@@ -20,7 +20,7 @@ Partial Public Class FrmCashReceive
     Dim objCashKindDT As DataTable      '現金種類
 
     Dim strCsmKind As String       'D:請示外出；0:零用金報帳；1:零用金領用；2:零用金還補；3:員工借支；4:員工還款
-    '現金出納控制人員工號
+    '現金分類代碼清單(以引號括起、逗號分隔)
     Dim strCsCodeList As String
     Dim objDT_CashKindUser As DataTable ' 現金種類人員資料   
     '預設的使用者資料
@@ -44,7 +44,7 @@ Partial Public Class FrmCashReceive
     Dim checkedCnt As Integer
     Dim SortFlag As Boolean = False
 
-    Public strShowCashPath As String   '撥還次數超過二，查詢詳細資料的頁面
+    Public strShowCashPath As String   '零用金概況頁面(會計狀態才顯示)
 
     Private Sub FrmCashReceive_InitComplete(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.InitComplete
 
@@ -135,7 +135,7 @@ Partial Public Class FrmCashReceive
             DDLSortMonth.SelectedIndex = intDefMonth
             BtnDelete.Attributes.Add("onclick", _
             "if(confirm('是否確定刪除本筆資料?')) return confirm('確定要永久刪除本筆資料?'); else return false;")
-            BindDDLSortData()   '繫結科室類別
+            BindDDLSortData()   '繫結現金分類
             BindDDLSortListData()
             BindDDLRosterData()
             BtnSaveStatus()
@@ -143,7 +143,7 @@ Partial Public Class FrmCashReceive
         End If
     End Sub
 
-    '繫結科室資料
+    '繫結現金分類資料
     Sub BindDDLSortData()
         ddl_Sort.DataSource = DB.Cash.DAT.CtrlSet.GetCashCsDT(strCsmKind, If(strCsCodeList = "", "", strDefUserName))
         ddl_Sort.DataTextField = "csName"
@@ -514,14 +514,14 @@ Partial Public Class FrmCashReceive
     End Sub
 
     Protected Sub DataGrid1_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles DataGrid1.SelectedIndexChanged
-        '不在新增、編輯、查詢狀況時，只能選最後一筆(因為有分頁，取消動作仍可選分頁)
+        '在新增、編輯、查詢狀況時，只能選最後一筆(因為有分頁，取消動作仍可選分頁)
         If ViewState("strWorkStatus") = "add" Or _
             ViewState("strWorkStatus") = "edit" Or _
             ViewState("strWorkStatus") = "search" Then
             DataGrid1.SelectedIndex = ViewState("intRecNo")
         End If
         '顯示選擇後的載入資料
-        '不要起重load，已在PageINDexChanged處理了
+        '不要重load，已在PreRender處理了
         '但選新增或編輯的資料時再處理是否顯示
     End Sub
 

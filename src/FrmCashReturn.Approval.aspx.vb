@@ -374,7 +374,7 @@ Partial Public Class FrmCashReturn
             If DataGrid1.SelectedIndex < 0 Or DataGrid1.SelectedIndex > DataGrid1.Items.Count - 1 Then
                 ToolsFun.WebMsgFun.Show("請點選一筆資料。")
             Else
-                ' Cell 2 of the batch list holds the batch number used as the key.
+                ' Cell 2 of the batch list holds csmNo, the batch's key.
                 LoadGrid2Data(intDefYear, DataGrid1.Items(DataGrid1.SelectedIndex).Cells(2).Text, 1, strModFlag, ddl_cashRoster.SelectedIndex, True)
                 ViewState("strWorkStatus") = "edit"
                 BtnAddStatus()

@@ -218,8 +218,8 @@ Partial Class FrmCashReturn
             0, 0, 0, -1, -1, -1, -1, 0, 0, 0, cmmCmd, Tran, cnnConn)
 
             If strCsmKind = "0" OrElse strCsmKind = "1" Then
-                ' Group numbers already collected in the session are written first, once per row
-                ' of that table, with this batch number.
+                ' The group numbers collected in the session are written back first (the whole table
+                ' once for each of its rows), only where a payment still holds this batch number.
                 objDT_KeyAndGroupNo = CType(Session("objDT_KeyAndGroupNo"), DataTable)
                 For j As Integer = 0 To objDT_KeyAndGroupNo.Rows.Count - 1
                     UpdateAcpGroupNo(cnnConn, Tran, TBCsmBatchNo.Text)

@@ -155,7 +155,7 @@ Partial Public Class FrmCashReturn
         End If
 
         ' There is no Case Else. Any kind other than "0", "1" or "2" leaves DT as Nothing, and
-        ' binding below then throws.
+        ' the row filter below then throws.
         Select Case strCsmKind                  '保管款科目撥還之項目
             Case "1"                                    '保管款撥還
                 If ViewState("strWorkStatus") <> "add" AndAlso ViewState("strWorkStatus") <> "edit" Then
@@ -226,7 +226,7 @@ Partial Public Class FrmCashReturn
 
         ' The filter is set after DataBind. The grid shows every returned row, but only rows
         ' with OrderFlag '1' are copied into objGrid2DT.
-        DT.DefaultView.RowFilter = " OrderFlag='1' "        '先以OrderFlag排序先出現未拋轉
+        DT.DefaultView.RowFilter = " OrderFlag='1' "        '只取OrderFlag為1者
         ' Clear first, so repeated loads don't stack rows. FK_DetailNo is not copied, so these
         ' rows keep the column default.
         objGrid2DT.Clear()

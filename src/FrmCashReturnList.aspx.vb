@@ -122,8 +122,8 @@ Partial Public Class FrmCashReturn
             Response.End()
         End If
 
-        ' This is built before the default below, so with no csmKind in the menu the script
-        ' receives ''.
+        ' This is built before the default below, so a menu with an empty csmKind gives the
+        ' script ''.
         ibtnSearchAcmWordNum.Attributes.Add("onclick", "OpenSearchMore('" + strCsmKind + "');")
 
         ' Without csmKind the page works on kind "0".

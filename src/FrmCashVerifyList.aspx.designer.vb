@@ -9,7 +9,7 @@ Partial Public Class FrmCashVerifyList
     '''</summary>
     '''<remarks>
     '''自動產生的欄位。
-    '''修改為將欄位宣告移至設計工具檔。
+    '''若要修改，請將欄位宣告從設計工具檔案移到程式碼後置檔案。
     '''</remarks>
     Protected WithEvents form1 As Global.System.Web.UI.HtmlControls.HtmlForm
 
@@ -18,7 +18,7 @@ Partial Public Class FrmCashVerifyList
     '''</summary>
     '''<remarks>
     '''自動產生的欄位。
-    '''修改為將欄位宣告移至設計工具檔。
+    '''若要修改，請將欄位宣告從設計工具檔案移到程式碼後置檔案。
     '''</remarks>
     Protected WithEvents Label2 As Global.System.Web.UI.WebControls.Label
 
@@ -27,7 +27,7 @@ Partial Public Class FrmCashVerifyList
     '''</summary>
     '''<remarks>
     '''自動產生的欄位。
-    '''修改為將欄位宣告移至設計工具檔。
+    '''若要修改，請將欄位宣告從設計工具檔案移到程式碼後置檔案。
     '''</remarks>
     Protected WithEvents txt_PassDate As Global.System.Web.UI.WebControls.TextBox
 
@@ -36,7 +36,7 @@ Partial Public Class FrmCashVerifyList
     '''</summary>
     '''<remarks>
     '''自動產生的欄位。
-    '''修改為將欄位宣告移至設計工具檔。
+    '''若要修改，請將欄位宣告從設計工具檔案移到程式碼後置檔案。
     '''</remarks>
     Protected WithEvents btn_Save As Global.System.Web.UI.WebControls.Button
 
@@ -45,7 +45,7 @@ Partial Public Class FrmCashVerifyList
     '''</summary>
     '''<remarks>
     '''自動產生的欄位。
-    '''修改為將欄位宣告移至設計工具檔。
+    '''若要修改，請將欄位宣告從設計工具檔案移到程式碼後置檔案。
     '''</remarks>
     Protected WithEvents Label1 As Global.System.Web.UI.WebControls.Label
 
@@ -54,7 +54,7 @@ Partial Public Class FrmCashVerifyList
     '''</summary>
     '''<remarks>
     '''自動產生的欄位。
-    '''修改為將欄位宣告移至設計工具檔。
+    '''若要修改，請將欄位宣告從設計工具檔案移到程式碼後置檔案。
     '''</remarks>
     Protected WithEvents DataGrid1 As Global.System.Web.UI.WebControls.DataGrid
 
@@ -63,7 +63,7 @@ Partial Public Class FrmCashVerifyList
     '''</summary>
     '''<remarks>
     '''自動產生的欄位。
-    '''修改為將欄位宣告移至設計工具檔。
+    '''若要修改，請將欄位宣告從設計工具檔案移到程式碼後置檔案。
     '''</remarks>
     Protected WithEvents TBPageQty As Global.System.Web.UI.WebControls.TextBox
 
@@ -72,7 +72,7 @@ Partial Public Class FrmCashVerifyList
     '''</summary>
     '''<remarks>
     '''自動產生的欄位。
-    '''修改為將欄位宣告移至設計工具檔。
+    '''若要修改，請將欄位宣告從設計工具檔案移到程式碼後置檔案。
     '''</remarks>
     Protected WithEvents lab_Count As Global.System.Web.UI.WebControls.Label
 End Class

@@ -9,7 +9,7 @@ Partial Public Class FrmScanBarCode
     '''</summary>
     '''<remarks>
     '''自動產生的欄位。
-    '''修改欄位宣告從欄位移至程式碼後置檔。
+    '''若要修改，請將欄位宣告從設計工具檔案移到程式碼後置檔案。
     '''</remarks>
     Protected WithEvents form1 As Global.System.Web.UI.HtmlControls.HtmlForm
 
@@ -18,7 +18,7 @@ Partial Public Class FrmScanBarCode
     '''</summary>
     '''<remarks>
     '''自動產生的欄位。
-    '''修改欄位宣告從欄位移至程式碼後置檔。
+    '''若要修改，請將欄位宣告從設計工具檔案移到程式碼後置檔案。
     '''</remarks>
     Protected WithEvents TBCsmCnt As Global.System.Web.UI.WebControls.TextBox
 
@@ -27,7 +27,7 @@ Partial Public Class FrmScanBarCode
     '''</summary>
     '''<remarks>
     '''自動產生的欄位。
-    '''修改欄位宣告從欄位移至程式碼後置檔。
+    '''若要修改，請將欄位宣告從設計工具檔案移到程式碼後置檔案。
     '''</remarks>
     Protected WithEvents TBCsmMoney As Global.System.Web.UI.WebControls.TextBox
 
@@ -36,7 +36,7 @@ Partial Public Class FrmScanBarCode
     '''</summary>
     '''<remarks>
     '''自動產生的欄位。
-    '''修改欄位宣告從欄位移至程式碼後置檔。
+    '''若要修改，請將欄位宣告從設計工具檔案移到程式碼後置檔案。
     '''</remarks>
     Protected WithEvents ddl_SortList As Global.System.Web.UI.WebControls.DropDownList
 
@@ -45,7 +45,7 @@ Partial Public Class FrmScanBarCode
     '''</summary>
     '''<remarks>
     '''自動產生的欄位。
-    '''修改欄位宣告從欄位移至程式碼後置檔。
+    '''若要修改，請將欄位宣告從設計工具檔案移到程式碼後置檔案。
     '''</remarks>
     Protected WithEvents txt_acmWordNum As Global.System.Web.UI.WebControls.TextBox
 
@@ -54,7 +54,7 @@ Partial Public Class FrmScanBarCode
     '''</summary>
     '''<remarks>
     '''自動產生的欄位。
-    '''修改欄位宣告從欄位移至程式碼後置檔。
+    '''若要修改，請將欄位宣告從設計工具檔案移到程式碼後置檔案。
     '''</remarks>
     Protected WithEvents Label1 As Global.System.Web.UI.WebControls.Label
 
@@ -63,7 +63,7 @@ Partial Public Class FrmScanBarCode
     '''</summary>
     '''<remarks>
     '''自動產生的欄位。
-    '''修改欄位宣告從欄位移至程式碼後置檔。
+    '''若要修改，請將欄位宣告從設計工具檔案移到程式碼後置檔案。
     '''</remarks>
     Protected WithEvents savescrollpos As Global.System.Web.UI.HtmlControls.HtmlInputHidden
 
@@ -72,7 +72,7 @@ Partial Public Class FrmScanBarCode
     '''</summary>
     '''<remarks>
     '''自動產生的欄位。
-    '''修改欄位宣告從欄位移至程式碼後置檔。
+    '''若要修改，請將欄位宣告從設計工具檔案移到程式碼後置檔案。
     '''</remarks>
     Protected WithEvents DataGrid2 As Global.System.Web.UI.WebControls.DataGrid
 
@@ -81,7 +81,7 @@ Partial Public Class FrmScanBarCode
     '''</summary>
     '''<remarks>
     '''自動產生的欄位。
-    '''修改欄位宣告從欄位移至程式碼後置檔。
+    '''若要修改，請將欄位宣告從設計工具檔案移到程式碼後置檔案。
     '''</remarks>
     Protected WithEvents btn_Input As Global.System.Web.UI.WebControls.Button
 
@@ -90,7 +90,7 @@ Partial Public Class FrmScanBarCode
     '''</summary>
     '''<remarks>
     '''自動產生的欄位。
-    '''修改欄位宣告從欄位移至程式碼後置檔。
+    '''若要修改，請將欄位宣告從設計工具檔案移到程式碼後置檔案。
     '''</remarks>
     Protected WithEvents txt_infoStream As Global.System.Web.UI.WebControls.TextBox
 End Class

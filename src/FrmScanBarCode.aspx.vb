@@ -366,7 +366,7 @@ Partial Class FrmScanBarCode
 
 #Region "DataGrid2_ItemDataBound"
     Private Sub DataGrid2_ItemDataBound(ByVal sender As System.Object, ByVal e As System.Web.UI.WebControls.DataGridItemEventArgs) Handles DataGrid2.ItemDataBound
-        '在 dataGrid 中的每一個 row, 當346 個 row 被 Bind 時, 檢查 dataitem 是否存在
+        '在 dataGrid 中的每一個 row 被 Bind 時, 檢查 dataitem 是否存在
         If e.Item.ItemType = ListItemType.Item Or e.Item.ItemType = ListItemType.SelectedItem Or e.Item.ItemType = ListItemType.AlternatingItem Or e.Item.ItemType = ListItemType.EditItem Then
 
             'Item Template 項目中的控制項

@@ -40,7 +40,7 @@ Public Class FrmShowCash
         '初始、总支出、总收入、未回收、机动资金
         If ObjCashDT.Rows.Count > 0 Then
             ' Appending "" turns DBNull into an empty string, which Val reads as 0. "#,0" adds
-            ' thousands separators and drops decimals.
+            ' thousands separators and rounds to whole units.
             LBInital.Text = Format(Val(ObjCashDT.Rows(0)("InitalCinMoney") & ""), "#,0")
             LBPayTotal.Text = Format(Val(ObjCashDT.Rows(0)("TotalPay") & ""), "#,0")
             LBInTotal.Text = Format(Val(ObjCashDT.Rows(0)("TotalCinMoney") & ""), "#,0")

@@ -54,7 +54,7 @@ Namespace DB.Cash.DAT
             LibSql.Exec("DELETE FROM cashDtl" & KeyW, parSqlCm, Nothing, parSqlTrans, "@y", parYear, "@n", parCsmNo)
         End Sub
 
-        ''' <summary>Adds a return batch (cashMain1), not yet approved; "Y" when written.</summary>
+        ''' <summary>Adds a return batch (cashMain1), approved when parPassFlag is True; "Y" when written.</summary>
         Public Shared Function InsertCashMain1Data(parYear As Integer, parCsmNo As Integer, parKind As String, parSDate As Object, parEDate As Object, parBatchNo As String, parMemo As String, parCnt As Integer, parMoney As Double, Optional p10 As Object = Nothing, Optional p11 As Object = Nothing, Optional p12 As Object = Nothing, Optional p13 As Object = Nothing, Optional parUser As String = Nothing, Optional parPassFlag As Boolean = False, Optional p16 As Object = Nothing, Optional p17 As Object = Nothing, Optional p18 As Object = Nothing, Optional p19 As Object = Nothing, Optional p20 As Object = Nothing, Optional p21 As Object = Nothing, Optional parSqlCm As SqlCommand = Nothing, Optional parSqlTrans As SqlTransaction = Nothing, Optional parSqlCn As SqlConnection = Nothing) As String
             LibSql.Exec("INSERT INTO cashMain1 (csmYear,csmNo,csmKind,csmSDate,csmEDate,csmBatchNo,csmMemo,csmCnt,csmMoney,csmPassFlag,csmUnitPassFlag,csmCreateUser,csmCreateDate,csmUpdateUser,csmUpdateDate) VALUES (@y,@n,@k,@sd,@ed,@b,@memo,@c,@m,@pf,'0',@u,@t,@u,@t)", parSqlCm, parSqlCn, parSqlTrans,
                 "@y", parYear, "@n", parCsmNo, "@k", parKind, "@sd", ToDbDate(parSDate), "@ed", ToDbDate(parEDate), "@b", parBatchNo, "@memo", parMemo, "@c", parCnt, "@m", parMoney, "@pf", If(parPassFlag, "1", "0"), "@u", parUser, "@t", Now)

@@ -124,7 +124,7 @@ Public Class ColT
   End Sub
 End Class
 
-''' <summary>One client's session: its SQLite connection, transaction and the tokens of the reply being built.</summary>
+''' <summary>One client's session: the shared SQLite connection, its transaction (a savepoint) and the tokens of the reply being built.</summary>
 Partial Public Class Session
   Public Db As SqliteConnection, InSavepoint As Boolean, TranCount As Integer, TranId As Long, NoCount As Boolean, LastError As String
   ''' <summary>The client whose request runs now (requests run one at a time, under Program.Gate).</summary>
