@@ -477,10 +477,7 @@ Partial Public Class FrmCashIn
 
     Private Function LoadGrid1Data(Optional ByVal parCinNo As Integer = 0, Optional ByVal parCinDate As String = Nothing, Optional ByVal parCsmYear As Integer = 0, Optional ByVal parCsmNo As Integer = 0, Optional ByVal parStatus As String = Nothing, Optional ByVal parSelectTxt As String = Nothing, Optional ByVal parWhereTxt As String = Nothing, Optional ByVal parOrderTxt As String = Nothing, Optional ByVal parCreateUser As String = Nothing, Optional ByVal parSortMonth As String = Nothing, Optional ByVal parCsCode As String = Nothing) As DataTable
         '把資料由資料庫取出(或只是查詢資料庫)
-        Dim DT As DataTable
-        DT = GetCashInDT(intDefYear, parCinNo, parCinDate, parCsmYear, parCsmNo, parStatus, parSelectTxt, parWhereTxt, parOrderTxt, parCreateUser, parSortMonth, parCsCode)
-
-        Return DT
+        Return GetCashInDT(intDefYear, parCinNo, parCinDate, parCsmYear, parCsmNo, parStatus, parSelectTxt, parWhereTxt, parOrderTxt, parCreateUser, parSortMonth, parCsCode)
     End Function
 
     '設定Grid Pager的ColumnSpan
@@ -563,7 +560,7 @@ Partial Public Class FrmCashIn
 
     '把目前所在的資料點在表格欄上 
     Private Sub GetCurrentData(Optional ByVal parCinNo As Integer = 0, Optional ByVal parCinDate As String = Nothing, Optional ByVal parCsmYear As Integer = 0, Optional ByVal parCsmNo As Integer = 0, Optional ByVal parWhereTxt As String = Nothing, Optional ByVal parOrderTxt As String = Nothing, Optional ByVal parCsCode As String = Nothing)
-        Dim DT As New DataTable
+        Dim DT As DataTable
         '-----------------------------------------------------------------------------------------------------------------------
         DT = LoadGrid1Data(parCinNo, parCinDate, parCsmYear, parCsmNo, , , parWhereTxt, parOrderTxt, , , _
         parCsCode)   '增加現金類別條件
@@ -581,7 +578,7 @@ Partial Public Class FrmCashIn
 
     '把指定的資料點在Grid1上
     Private Sub MoveToCurrentData(Optional ByVal parCinNo As Integer = 0, Optional ByVal parCinDate As String = Nothing, Optional ByVal parCsmNo As String = Nothing, Optional ByVal parWhereTxt As String = Nothing, Optional ByVal parOrderTxt As String = Nothing, Optional ByVal parCsCode As String = Nothing, Optional ByVal parCsmBatchNo As String = Nothing)
-        Dim DT As New DataTable
+        Dim DT As DataTable
 
         If parCsmBatchNo <> Nothing Then
             parWhereTxt = " AND csmBatchNo='" + Replace(parCsmBatchNo, "'", "''") + "' "

@@ -494,11 +494,8 @@ Partial Public Class FrmCashReceive
                         Optional ByVal parOrderTxt As String = Nothing, Optional ByVal parCsmMonth As String = Nothing, _
                         Optional ByVal parCreateUser As String = Nothing, Optional ByVal parUnitNo As String = Nothing, _
                         Optional ByVal parCsCode As String = Nothing, Optional ByVal parCsmKind As String = Nothing) As DataTable
-        Dim mDt As DataTable
         '製作搜尋當年
-        mDt = DB.Cash.DAT.ActCashDT.GetCashMainDT(intDefYear, parCsmNo, parCsmDate, parSelectTxt, parWhereTxt, parOrderTxt, parCsmMonth, parCreateUser, parUnitNo, parCsCode, parCsmKind)
-
-        Return mDt
+        Return DB.Cash.DAT.ActCashDT.GetCashMainDT(intDefYear, parCsmNo, parCsmDate, parSelectTxt, parWhereTxt, parOrderTxt, parCsmMonth, parCreateUser, parUnitNo, parCsCode, parCsmKind)
     End Function
 
     Private Sub DataGrid1_ItemCreated(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.DataGridItemEventArgs) Handles DataGrid1.ItemCreated
@@ -576,7 +573,7 @@ Partial Public Class FrmCashReceive
                                Optional ByVal parWhereTxt As String = Nothing, _
                                Optional ByVal parOrderTxt As String = Nothing, _
                                Optional ByVal parCsCode As String = Nothing)
-        Dim objgrid1dt As New DataTable
+        Dim objgrid1dt As DataTable
 
         objgrid1dt = LoadGrid1Data(parCsmNo, parCsmDate, Nothing, Nothing, Nothing, parWhereTxt, parOrderTxt, DDLSortMonth.SelectedValue, Nothing, Nothing, parCsCode, strCsmKind)
         With objgrid1dt
@@ -595,7 +592,7 @@ Partial Public Class FrmCashReceive
 
         Dim intLoop As Integer
         '先取得該筆資料所在的月份
-        Dim objgrid1dt As New DataTable
+        Dim objgrid1dt As DataTable
         objgrid1dt = LoadGrid1Data(parCsmNo, parCsmDate, Nothing, Nothing, Nothing, parWhereTxt, parOrderTxt, , Nothing, Nothing, parCsCode, strCsmKind)
         '依月份取資料
         If objgrid1dt.Rows.Count > 0 Then

@@ -37,7 +37,7 @@ Partial Public Class FrmCashReturn
     ''' </summary>
     Private Sub MoveToCurrentData(Optional ByVal parCsmNo As Integer = 0, Optional ByVal parCsmBatchNo As String = Nothing, Optional ByVal parCsmDate As String = Nothing, Optional ByVal parWhereTxt As String = Nothing, Optional ByVal parOrderTxt As String = Nothing, Optional ByVal parCsCode As String = Nothing)
         Dim i As Integer
-        Dim dt As New DataTable
+        Dim dt As DataTable
         Dim intMTH As Integer
 
         ' A Nothing or empty batch number skips this filter. Quotes are doubled to keep the value

@@ -437,9 +437,7 @@ Partial Public Class FrmCashReturn
 
 
     Private Function LoadGrid1Data(Optional ByVal parCsmNo As Integer = 0, Optional ByVal parCsmSDate As String = Nothing, Optional ByVal parCsmEDate As String = Nothing, Optional ByVal parCsmCnt As Integer = 0, Optional ByVal parCsmMemo As String = Nothing, Optional ByVal parSelectTxt As String = Nothing, Optional ByVal parWhereTxt As String = Nothing, Optional ByVal parOrderTxt As String = Nothing, Optional ByVal parCsmUnitNo As String = Nothing, Optional ByVal parCsmMonth As String = Nothing, Optional ByVal parCreateUser As String = Nothing, Optional ByVal parCsCode As String = Nothing, Optional ByVal parFind As String = Nothing) As DataTable
-        Dim dt As DataTable = ActCashDT.GetCashMain1DT(intDefYear, strCsmKind, parCsmNo, parCsmSDate, parCsmEDate, parCsmMemo, parSelectTxt, parWhereTxt, parOrderTxt, parCsmUnitNo, parCsmMonth, parCreateUser, parCsCode, parFind)
-
-        Return dt
+        Return ActCashDT.GetCashMain1DT(intDefYear, strCsmKind, parCsmNo, parCsmSDate, parCsmEDate, parCsmMemo, parSelectTxt, parWhereTxt, parOrderTxt, parCsmUnitNo, parCsmMonth, parCreateUser, parCsCode, parFind)
     End Function
 
     '動態設定grid1.pager總colspan
@@ -501,7 +499,7 @@ Partial Public Class FrmCashReturn
     End Sub
 
     Private Sub GetCurrentData(Optional ByVal parCsmNo As Integer = 0, Optional ByVal parCsmDate As String = Nothing, Optional ByVal parWhereTxt As String = Nothing, Optional ByVal parOrderTxt As String = Nothing, Optional ByVal parCsCode As String = Nothing)
-        Dim dtTemp As New DataTable
+        Dim dtTemp As DataTable
 
         dtTemp = LoadGrid1Data(parCsmNo, parCsmDate, , , , , parWhereTxt:=parWhereTxt, parOrderTxt:=parOrderTxt, parCsCode:=parCsCode)
         With dtTemp

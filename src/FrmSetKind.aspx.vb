@@ -717,7 +717,7 @@ Public Class FrmSetKind
         End If
         Dim strEmp As String = Trim(text_goto.Text)
 
-        Dim dtData As New DataTable
+        Dim dtData As DataTable
         dtData = LoadGridMainData(strCsmKind)
         dtData.DefaultView.Sort = "cskUser DESC"
         Me.ViewState("SortField") = "cskUser DESC"

@@ -233,10 +233,10 @@ Public Module TSql
   Private Function ParseFrom(ts As List(Of Tok)) As List(Of FromItem)
     Dim r As New List(Of FromItem), i = 0
     While i < ts.Count
-      Dim it As New FromItem, e = i
+      Dim it As New FromItem
       While i < ts.Count AndAlso JoinW.Contains(ts(i).U) : it.Join.Add(ts(i)) : i += 1 : End While
       If i >= ts.Count Then Exit While
-      e = If(ts(i).T = "(", Match(ts, i), i)
+      Dim e = If(ts(i).T = "(", Match(ts, i), i)
       it.Tbl.AddRange(ts.GetRange(i, e - i + 1)) : i = e + 1
       If i < ts.Count AndAlso ts(i).U = "AS" Then i += 1
       If i < ts.Count AndAlso ts(i).K <> "p"c AndAlso Not JoinW.Contains(ts(i).U) AndAlso ts(i).U <> "ON" Then it.Als = ts(i) : i += 1
